@@ -1,0 +1,8 @@
+Friend Interface IParser
+
+    ''' <summary>
+    ''' Fills arr and sets nextUrl to the following page, or leaves it empty when there is none.
+    ''' </summary>
+    Sub ParseText(text As String, ByRef arr As Object(,), ByRef nextUrl As String)
+
+End Interface
