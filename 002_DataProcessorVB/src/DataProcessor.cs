@@ -1,4 +1,4 @@
-using RenlaLix;
+using GaltarioRTD;
 
 namespace DataProcessorVB
 {

@@ -15,9 +15,9 @@ Friend Partial Class ddeServer
     Private CriticalLock As New Object
     Private ParentWorkCompleted As Action(Of Object)
     Private _Service As String
-    Friend Property MaxUpdateRows As Integer = -1
+    Friend Property MaxUpdateRows As Integer = -1 Implements IRDServer.MaxUpdateRows
     Friend Property MinUpdateTime As Integer = -1
-    Friend Property MaxUpdateTime As Integer = -1
+    Friend Property MaxUpdateTime As Integer = -1 Implements IRDServer.MaxUpdateTime
     Friend TimeOut As Integer = 1000 '1 second
     '"cells" by ProgID.Topic.Item
     Private Clients As New Dictionary(Of String, Client.DdeClient)(5)
@@ -55,7 +55,7 @@ Friend Partial Class ddeServer
     ''' Cleared on each ServerStart.
     ''' </summary>
     Private BadTopics As New Dictionary(Of String, Integer)
-    Friend ReadOnly Property IsOperational() As Boolean
+    Friend ReadOnly Property IsOperational() As Boolean Implements IRDServer.IsOperational
         Get
             Return Me._IsOperational
         End Get
@@ -165,11 +165,11 @@ Friend Partial Class ddeServer
     End Sub
 
     Public Property HasChanges() As Boolean
-    Public Property LastTopicCount() As Integer
-    Friend Property NoDataCycleCount() As Integer
+    Public Property LastTopicCount() As Integer Implements IRDServer.LastTopicCount
+    Friend Property NoDataCycleCount() As Integer Implements IRDServer.NoDataCycleCount
 
-    Public Property NotifyTime() As DateTime
-    Public Property StartRefreshTime() As DateTime
+    Public Property NotifyTime() As DateTime Implements IRDServer.NotifyTime
+    Public Property StartRefreshTime() As DateTime Implements IRDServer.StartRefreshTime
 
     ''' <summary>
     ''' Requests the current value with up to 5 tries, 50 ms apart. That is at most 5 × 1000 + 4 ×

@@ -8,7 +8,7 @@ Friend Class rdCell
     Private _Column As rdColumn
     Private _Value As Object
 
-    Friend Property TopicID As Integer
+    Friend Property TopicID As Integer Implements IRDTopic.TopicID
 
     Friend ReadOnly Property Row() As Integer
         Get
@@ -139,7 +139,7 @@ Friend Class rdCell
 
     End Function
 
-    Friend Property Value() As Object
+    Friend Property Value() As Object Implements IRDTopic.Value
         Get
             ' The getter computes calculated values fresh but does not store them.
             If Me.Column.IsCalculatedField _
@@ -158,7 +158,7 @@ Friend Class rdCell
         End Set
     End Property
 
-    Friend Property Connected() As Boolean
+    Friend Property Connected() As Boolean Implements IRDTopic.Connected
 
 
     Friend Sub New(ByVal row As Integer, ByVal column As rdColumn, ByVal value As Object)

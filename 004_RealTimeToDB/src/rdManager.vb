@@ -257,8 +257,8 @@ Public Class rdManager
             If String.IsNullOrEmpty(conn.ConnectionString) Then
                 Continue For
             End If
-            ' Entries with no source file are skipped.
-            If String.IsNullOrEmpty(conn.ElementInformation.Source) Then
+            ' Entries not written in the program's own configuration file (machine.config) are skipped.
+            If Not conn.ElementInformation.IsPresent Then
                 Continue For
             End If
 

@@ -16,12 +16,12 @@ Friend Class rdServer
     Friend Property HasChanges As Boolean
     Private ParentWorkCompleted As Action(Of Object)
     Public Property ErrorMessage As String Implements IRDServer.ErrorMessage
-    Friend Property MaxUpdateRows As Integer = -1
+    Friend Property MaxUpdateRows As Integer = -1 Implements IRDServer.MaxUpdateRows
     Friend Property MinUpdateTime As Integer = -1
-    Friend Property MaxUpdateTime As Integer = -1
+    Friend Property MaxUpdateTime As Integer = -1 Implements IRDServer.MaxUpdateTime
     Private FirstNotifyTime As DateTime
-    Friend Property NotifyTime As DateTime
-    Friend Property StartRefreshTime As DateTime
+    Friend Property NotifyTime As DateTime Implements IRDServer.NotifyTime
+    Friend Property StartRefreshTime As DateTime Implements IRDServer.StartRefreshTime
     Private CriticalLock As New Object
     Public Property HeartbeatInterval As Integer = -1 Implements Excel.IRTDUpdateEvent.HeartbeatInterval
 
@@ -61,7 +61,7 @@ Friend Class rdServer
         Return RTDObject
     End Function
 
-    Friend ReadOnly Property IsOperational() As Boolean
+    Friend ReadOnly Property IsOperational() As Boolean Implements IRDServer.IsOperational
 
         Get
             Return RTD IsNot Nothing
@@ -74,7 +74,7 @@ Friend Class rdServer
         Return ServerStart()
     End Function
 
-    Public Function ServerStart() As Integer
+    Public Function ServerStart() As Integer Implements IRDServer.ServerStart
         ' The cycle counters start from zero on every start and restart.
         LastTopicCount = 0 : NoDataCycleCount = 0
         'EXCEL uses a separate thread to call ConnectData and ServerTerminate when the sheet gets activated and deactivated
@@ -91,14 +91,14 @@ Friend Class rdServer
     End Function
 
     'Terminates the server. Must be called when RTD disconnects rdServer
-    Public Sub ServerTerminate()
+    Public Sub ServerTerminate() Implements IRDServer.ServerTerminate
         SyncLock CriticalLock
             Status = 0
             Try
                 If RTD IsNot Nothing Then RTD.ServerTerminate()
             Catch ex As Exception
                 AppMessage.Add("ServerTerminate", "ServerTerminate {0}: {1}", ProgID(), ex.Message)
-                rdTrace.WriteLine("ServerTerminate", "ServerTerminate {0}: {1}", New String() {ProgID, ex.Message})
+                rdTrace.WriteLine("ServerTerminate {0}: {1}", ProgID, ex.Message)
             End Try
             TopicManager.ClearTopics()
             ' With RTD cleared, IsOperational is False until ServerRestart creates a new object.
@@ -106,7 +106,7 @@ Friend Class rdServer
         End SyncLock
     End Sub
 
-    Public Function ConnectData(topic As IRDTopic, ByRef strings() As Object) As Boolean
+    Public Function ConnectData(topic As IRDTopic, ByRef strings() As Object) As Boolean Implements IRDServer.ConnectData
 
         'Name the new topic and pass it to the local RTD Server for a value. At the very least, the
         ' function will return a Null value for "initialization"
@@ -141,7 +141,7 @@ Friend Class rdServer
     End Function
 
     'Sends a disconnect notification for the specified TopicID to local the RTD server.
-    Public Sub DisconnectData(topic As IRDTopic)
+    Public Sub DisconnectData(topic As IRDTopic) Implements IRDServer.DisconnectData
         If topic Is Nothing Then Return
         SyncLock CriticalLock
             If Status <= 0 Then Exit Sub
@@ -205,7 +205,7 @@ Friend Class rdServer
     'BACKGROUND WORKER
     Private Worker As rdBackground
     Private _LastTopicCount As Integer
-    Friend Property LastTopicCount As Integer
+    Friend Property LastTopicCount As Integer Implements IRDServer.LastTopicCount
         Get
             Return _LastTopicCount
         End Get
@@ -244,7 +244,7 @@ Friend Class rdServer
         End If
         ParentWorkCompleted.Invoke(result)
     End Sub
-    Friend Property NoDataCycleCount As Integer
+    Friend Property NoDataCycleCount As Integer Implements IRDServer.NoDataCycleCount
 
     'This is the real work done here
     Private Sub DoRefreshData()
