@@ -19,6 +19,9 @@ Public Class FormRealTimeToDB
         InitializeComponent()
 
         ' Agregue cualquier inicialización después de la llamada a InitializeComponent().
+        ' Mono's DataGridView maps its columns' DataPropertyName only when it binds (at handle
+        ' creation), not when Load gives BindingSource1 its list: the item type is given here.
+        BindingSource1.DataSource = GetType(rdTable)
 
     End Sub
 

@@ -142,6 +142,7 @@ Public Class WindowJobTests
             window.CountProcessRow()
             window.Click("ButtonServiceStart")
             Assert.True(WaitUntil(Function() window.Log().Contains("Table rtdtest.quotes loaded")), window.Log())
+            Assert.Equal("rtdtest.quotes", window.GridText(0, "ColumnTable"))
 
             File.WriteAllLines(feed, {"Feed.Rtd|AAA!LAST=1.5", "Feed.Rtd|BBB!LAST=2.5"})
 
@@ -226,6 +227,13 @@ Public Class WindowRunner
 
     Public Function Log() As String
         Return Ui(Function() Form.TextBoxLog.Text)
+    End Function
+
+    ''' <summary>
+    ''' The text a cell of the tables grid shows.
+    ''' </summary>
+    Public Function GridText(ByVal row As Integer, ByVal column As String) As String
+        Return Ui(Function() CStr(Form.TableServices.Rows(row).Cells(column).FormattedValue))
     End Function
 
     ''' <summary>
