@@ -171,7 +171,7 @@ Friend Class AuthDataOAuth2
         ' Authorization header (see SetRequestAuth).
         Select Case Provider.ResponseType
             Case OAuthResponseType.Token
-                url &= If(url.Contains("?"), "", "?") & "access_token=" & access_token
+                url &= If(url.Contains("?"), "&", "?") & "access_token=" & access_token
             Case OAuthResponseType.Code
                 ' Nothing to do.
         End Select

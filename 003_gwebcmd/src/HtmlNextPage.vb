@@ -96,9 +96,9 @@ Friend NotInheritable Class HtmlNextPage
     If Not String.IsNullOrEmpty(url) Then
       Try
         Dim uri As New Uri(url)
-        ' Keeps the scheme and host plus a slash; port, path and query are cut. An unparsable url
+        ' Keeps the scheme, host and port plus a slash; path and query are cut. An unparsable url
         ' leaves "/".
-        urlRoot = url.Substring(0, url.IndexOf(uri.Host, StringComparison.Ordinal) + uri.Host.Length) & "/"
+        urlRoot = uri.GetLeftPart(UriPartial.Authority) & "/"
       Catch ex As Exception
       End Try
     End If

@@ -5,4 +5,9 @@ Friend Interface IParser
     ''' </summary>
     Sub ParseText(text As String, ByRef arr As Object(,), ByRef nextUrl As String)
 
+    ''' <summary>
+    ''' Sets nextUrl to the page after text, or to Nothing when there is none.
+    ''' </summary>
+    Sub GetNextUrl(text As String, ByRef nextUrl As String)
+
 End Interface

@@ -292,7 +292,7 @@ Friend NotInheritable Class IeCmd
             If Not OpenPage(ie, ieTab, url, text, wait) Then
                 Console.WriteLine(My.Resources.NotFound,
                                   url.Substring(0, If(url.Length > 50, 50, url.Length)))
-                Exit For
+                Return False
             End If
 
             ' Later pages are reached through next links, so re-running actions there would act on
@@ -316,12 +316,13 @@ Friend NotInheritable Class IeCmd
                 End If
                 ' If cleaning fails, the raw HTML is written instead.
                 Try
-                    Dim t As String = HtmlCleaner.GetPageHtml(text)
+                    Dim t As String = If(CleanHtml, HtmlCleaner.GetPageHtml(text), text)
                     text = t
                 Catch ex As Exception
                     Console.WriteLine(ex.Message)
                 End Try
                 CommandLine.WriteAllText(fileName, text, outputEncoding)
+                Echo(url, fileName, "ok")
             End If
 
             If Not formatter Is Nothing Then
@@ -460,6 +461,14 @@ Friend NotInheritable Class IeCmd
     End Function
 
     ''' <summary>
+    ''' Echoes a saved page as WebCmd does: the URL and the file name, each when its switch is on.
+    ''' </summary>
+    Private Shared Sub Echo(url As String, fileName As String, status As String)
+        If EchoUrl Then WebCmd.Echo(url, status)
+        If EchoOutputFileName Then WebCmd.Echo(Path.GetFileName(fileName), status)
+    End Sub
+
+    ''' <summary>
     ''' Inserts a two-digit page number before the extension, so ("out.html", 3) gives
     ''' "out-03.html". A name without a dot gets "-03" appended.
     ''' </summary>
@@ -468,7 +477,7 @@ Friend NotInheritable Class IeCmd
             Return fileName
         End If
         Dim n As Integer = fileName.LastIndexOf("."c)
-        If n < 0 OrElse n < fileName.IndexOf("\"c) Then
+        If n < 0 OrElse n < fileName.LastIndexOf("\"c) Then
             Return String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}-{1:D2}", fileName, pageNumber)
         Else
             Return fileName.Insert(n, String.Format(System.Globalization.CultureInfo.InvariantCulture, "-{0:D2}", pageNumber))
@@ -562,7 +571,7 @@ Friend NotInheritable Class IeCmd
             Console.WriteLine("{0}->{1}", col, tf.Columns(col))
         Next
         For r As Integer = 0 To tf.RowCount - 1
-            Console.WriteLine(tf.Item(r, "URL"))
+            Console.WriteLine(tf(r, "URL"))
         Next
     End Sub
 

@@ -239,7 +239,7 @@ Friend Class OutputCsvFormatter
     CurrentOutputColumns.Clear()
     Dim theReader As IO.StreamReader = Nothing
     Try
-      theReader = New IO.StreamReader(fileName, fileEncoding)
+      theReader = New IO.StreamReader(fileName, If(fileEncoding, System.Text.Encoding.UTF8))
       Dim firstLine As String = theReader.ReadLine()
       If Not String.IsNullOrEmpty(firstLine) Then
         Dim cells As String() = firstLine.Split(New String() {Separator}, StringSplitOptions.RemoveEmptyEntries)

@@ -54,7 +54,7 @@ Partial Public Class PageConnectWeb
         ComboBoxOAuthProvider.DataSource = OAuthProviders
         ComboBoxOAuthProvider.DisplayMember = "FriendlyName"
         ComboBoxOAuthProvider.ValueMember = "ProviderName"
-        ComboBoxOAuthProvider.DataBindings.Add("Text", ConnectionData.Connection, "AuthProvider")
+        ComboBoxOAuthProvider.DataBindings.Add("SelectedValue", ConnectionData.Connection, "AuthProvider")
         ComboBoxServiceUrl.DataBindings.Add("Text", ConnectionData.Connection, "ServiceUrl")
         ComboBoxScope.DataBindings.Add("Text", ConnectionData.Connection, "Scope")
         ComboBoxAcceptText.DataBindings.Add("Text", ConnectionData.Connection, "Accept")
@@ -134,9 +134,11 @@ Partial Public Class PageConnectWeb
             If _Url = value Then Exit Property
             _Url = value
             Me.NotifyPropertyChanged("Url")
+            RaiseEvent UrlChanged(Me, EventArgs.Empty)
             ' TestConnectionEnabled is derived from Url, so the bound button's Enabled state
             ' refreshes only when this notification fires.
             Me.NotifyPropertyChanged("TestConnectionEnabled")
+            RaiseEvent TestConnectionEnabledChanged(Me, EventArgs.Empty)
             ' Discovery is deferred while hidden; Reload runs it when the page is shown.
             If Me.Visible Then
                 DiscoverOnUrlChange()
@@ -144,6 +146,9 @@ Partial Public Class PageConnectWeb
         End Set
     End Property
     Private _Url As String
+    ' Binding under Mono listens to XxxChanged events only, not to PropertyChanged.
+    Public Event UrlChanged As EventHandler
+    Public Event TestConnectionEnabledChanged As EventHandler
     Public ReadOnly Property TestConnectionEnabled As Boolean
         Get
             Return IsUrlValid(_Url)

@@ -93,7 +93,7 @@ Partial Public Class ParserCsv : Implements IParser
     nextUrl = Nothing
   End Sub
 
-  Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+  Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
 
     nextUrl = Nothing
   End Sub

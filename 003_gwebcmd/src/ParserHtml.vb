@@ -885,8 +885,8 @@ Public Class ParserHtml
                             ' ignore the last rows with only 1 column
                             ' usually contains "next page" link
                             Dim columnCount As Integer = 0
-                            For i As Integer = 1 To (tableData.ColumnIndex - 1)
-                                ' This reads output columns 1 to ColumnIndex-1 of the row just
+                            For i As Integer = 1 To tableData.ColumnIndex
+                                ' This reads output columns 1 to ColumnIndex of the row just
                                 ' written; fewer than two filled cells withdraws the row.
                                 If Not String.IsNullOrEmpty(CStr(arr(i, parserData.OutputRowIndex))) Then columnCount += 1
                             Next
@@ -992,7 +992,7 @@ Public Class ParserHtml
     ''' <summary>
     ''' Nothing happens when nextUrl is Nothing.
     ''' </summary>
-    Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+    Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
         If Not (nextUrl Is Nothing) Then
             If (nextUrl.IndexOf("finance.yahoo.com/q/op?", StringComparison.OrdinalIgnoreCase) > 0) Then
                 GetYahooOptionsNextLink(text, nextUrl)

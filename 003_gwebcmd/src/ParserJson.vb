@@ -438,7 +438,7 @@ Partial Friend NotInheritable Class ParserJson
     ''' Finds a next-page link. A link paired with rel "next", or an absolute URL under a "next"
     ''' property, ends the scan at once; if none is found, nextUrl keeps the value passed in.
     ''' </summary>
-    Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+    Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
         ' Option-chain URLs are paged by expiry date instead of by link.
         If nextUrl IsNot Nothing AndAlso nextUrl.IndexOf("google.com/finance/option_chain?", StringComparison.OrdinalIgnoreCase) > 0 Then
             GetGoogleOptionsNextLink(text, nextUrl)
@@ -496,6 +496,7 @@ Partial Friend NotInheritable Class ParserJson
                                         inRel = False
                                     Else
                                         isNext = True
+                                        inRel = False
                                     End If
                                 ElseIf inHref Then
                                     If isNext Then

@@ -142,7 +142,7 @@ Public Class ParserText
     'GetNextUrl()
     'Afleiden van URL voor volgende pagina, indien bestaande
     '**************************************************************************************
-    Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+    Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
         nextUrl = Nothing
     End Sub
 

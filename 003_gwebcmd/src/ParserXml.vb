@@ -610,7 +610,7 @@ Friend Class ParserXml
     ''' Returns the href of the first element with rel="next". When none is found, nextUrl is
     ''' left unchanged.
     ''' </summary>
-    Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String)
+    Friend Sub GetNextUrl(ByVal text As String, ByRef nextUrl As String) Implements IParser.GetNextUrl
         Dim textReader As StringReader = Nothing
         Dim reader As XmlReader = Nothing
         Try

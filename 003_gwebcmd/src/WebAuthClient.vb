@@ -16,7 +16,7 @@ Public NotInheritable Class WebAuthClient
         Discoverer.AddOAuthProviderDomains(provider.ProviderName, provider.Domains)
     End Sub
 
-    Public Shared Sub AddOAuthProvider(ByVal providerName As String, ByVal version As OAuthVersion, ByVal isUserKey As Boolean, ByVal appName As String, ByVal clientId As String, ByVal clientSecret As Security.SecureString, ByVal redirectUrl As String, ByVal requestUrl As String, ByVal authorizationUrl As String, ByVal accessUrl As String, ByVal responseType As OAuthResponseType, ByVal domains As String())
+    Public Shared Sub AddOAuthProvider(ByVal providerName As String, ByVal version As OAuthVersion, ByVal isUserKey As Boolean, ByVal appName As String, ByVal clientId As String, ByVal clientSecret As System.Security.SecureString, ByVal redirectUrl As String, ByVal requestUrl As String, ByVal authorizationUrl As String, ByVal accessUrl As String, ByVal responseType As OAuthResponseType, ByVal domains As String())
         If String.IsNullOrEmpty(providerName) Then Exit Sub
         OAuthProviderCache.AddOAuthProvider(providerName, version, isUserKey, appName, clientId, clientSecret, redirectUrl, requestUrl, authorizationUrl, accessUrl, responseType, domains)
         Discoverer.AddOAuthProviderDomains(providerName, domains)

@@ -98,7 +98,7 @@ Friend NotInheritable Class WebCmd
     ''' Prints one console line of at most 79 characters, keeping the status whole and cutting the
     ''' name.
     ''' </summary>
-    Private Shared Sub Echo(ByVal name As String, ByVal status As String)
+    Friend Shared Sub Echo(ByVal name As String, ByVal status As String)
         Dim add As String
         If status Is Nothing Then
             status = String.Empty
@@ -180,7 +180,7 @@ Friend NotInheritable Class WebCmd
             Return
         End If
 
-        Dim tf As New gwebcmd.TaskFile(url.Substring(1), Encoding.GetEncoding(65001))
+        Dim tf As New TaskFile(url.Substring(1), Encoding.GetEncoding(65001))
 
         Dim indexURL As Integer
         ' Without a URL column the run stops with exit code 3.
@@ -249,24 +249,25 @@ Friend NotInheritable Class WebCmd
         End If
 
         Dim status As Integer
-        Dim parser As gwebcmd.IParser = Nothing
+        Dim parser As IParser = Nothing
         Do While Not String.IsNullOrEmpty(nextUrl) AndAlso Not usedUrls.Contains(nextUrl)
             url = nextUrl
+            usedUrls.Add(url)
             Dim body As String = Nothing
-            Dim redirect As String = Nothing
+            Dim responseCharacterSet As String = Nothing
             ' reLogon forces the connection wizard before every request, as if the server had
             ' answered 401.
             If reLogon Then
                 status = 401
             Else
-                status = WebDataClient.GetWebText(url, postData, accept, userAgent, timeout, body, redirect)
+                status = WebDataClient.GetWebText(url, postData, accept, userAgent, timeout, body, responseCharacterSet)
             End If
 
             If status <> 200 Then
                 ' Any non-200 status opens the wizard. The page is fetched again only when the
                 ' wizard returns OK.
                 If RunConnectionWizard(url) = DialogResult.OK Then
-                    status = WebDataClient.GetWebText(url, postData, accept, userAgent, timeout, body, redirect)
+                    status = WebDataClient.GetWebText(url, postData, accept, userAgent, timeout, body, responseCharacterSet)
                 End If
             End If
 
@@ -302,24 +303,27 @@ Friend NotInheritable Class WebCmd
                 End If
                 ' The encoding is detected from the first page and then kept for every later page
                 ' of this run.
+                If outputEncoding Is Nothing AndAlso Not String.IsNullOrEmpty(responseCharacterSet) Then
+                    outputEncoding = Encoding.GetEncoding(responseCharacterSet)
+                End If
                 If outputEncoding Is Nothing Then
                     If parser Is Nothing Then
                         outputEncoding = WebDataLoad.DetectTextEncoding(body)
                     Else
                         If (TypeOf parser Is ParserXml) Then
-                            outputEncoding = gwebcmd.WebDataLoad.DetectXmlEncoding(body)
+                            outputEncoding = WebDataLoad.DetectXmlEncoding(body)
                         ElseIf (TypeOf parser Is ParserHtml) Then
-                            outputEncoding = gwebcmd.WebDataLoad.DetectHtmlEncoding(body)
+                            outputEncoding = WebDataLoad.DetectHtmlEncoding(body)
                         End If
                     End If
                 End If
                 If WebDataLoad.CleanHtml Then
-                    If parser Is Nothing Then parser = gwebcmd.WebDataLoad.GetParser(body, Nothing)
+                    If parser Is Nothing Then parser = WebDataLoad.GetParser(body, Nothing)
                     ' Only HTML bodies are cleaned. If cleaning fails, the message is printed and
                     ' the raw body is saved.
                     If (TypeOf parser Is ParserHtml) Then
                         Try
-                            Dim actualBody As String = gwebcmd.HtmlCleaner.GetPageHtml(body)
+                            Dim actualBody As String = HtmlCleaner.GetPageHtml(body)
                             body = actualBody
                         Catch ex As Exception
                             Console.WriteLine(ex.Message)
@@ -364,7 +368,7 @@ Friend NotInheritable Class WebCmd
             Return
         End If
 
-        Dim tf As New gwebcmd.TaskFile(url.Substring(1), Encoding.GetEncoding(65001))
+        Dim tf As New TaskFile(url.Substring(1), Encoding.GetEncoding(65001))
 
 
         Dim indexURL As Integer
@@ -398,7 +402,7 @@ Friend NotInheritable Class WebCmd
         Dim outputFileName As String
 
         For r As Integer = 0 To tf.RowCount - 1
-            url = tf.Item(r, indexURL)
+            url = tf(r, indexURL)
             If Not formatter Is Nothing AndAlso String.IsNullOrEmpty(cmdLineAdd) AndAlso indexAdd > 0 Then
                 formatter.Add = tf.StringValue(r, indexAdd)
             End If
@@ -418,7 +422,7 @@ Friend NotInheritable Class WebCmd
             If LoadWebToCSV(url, postData, accept, userAgent, timeout, pages, noLogon, reLogon, delay, downloadFileName, outputFileName, outputEncoding, formatter, parserParameters) Then
                 ' When a command-line file name is set, rows after the first successful one append
                 ' to the same CSV instead of replacing it.
-                If Not formatter Is Nothing AndAlso Not String.IsNullOrEmpty(cmdLineFileName) Then
+                If Not formatter Is Nothing AndAlso Not String.IsNullOrEmpty(cmdLineCsvFileName) Then
                     formatter.Append = True
                 End If
             End If
@@ -527,7 +531,7 @@ Friend NotInheritable Class WebCmd
                 If String.Equals(csvFileName, outputFileName) Then formatter.Append = True
             Next
         Else
-            Dim tf As New gwebcmd.TaskFile(textFileName.Substring(1), Encoding.GetEncoding(65001))
+            Dim tf As New TaskFile(textFileName.Substring(1), Encoding.GetEncoding(65001))
             Dim indexFileName As Integer
             ' Without a FileName column the run stops with exit code 3.
             If Not tf.Columns.TryGetValue("FileName", indexFileName) Then

@@ -165,7 +165,15 @@ Public NotInheritable Class WebDataLoad
             httpRequest.Method = "GET"
         Else
             httpRequest.Method = "POST"
+        End If
 
+        If authHeaderSet OrElse AutoLogon Then
+            If Not WebAuthClient.SetRequestAuth(httpRequest) Then
+                Return HttpStatusCode.Unauthorized
+            End If
+        End If
+
+        If Not String.IsNullOrEmpty(postData) Then
             Dim postEncoding As New UTF8Encoding()
             Dim byteArray As Byte() = postEncoding.GetBytes(postData)
 
@@ -183,12 +191,6 @@ Public NotInheritable Class WebDataLoad
         ' The path is captured before sending. After automatic redirects Address holds the
         ' final uri, so a differing path shows a redirect happened.
         requestPath = httpRequest.Address.AbsolutePath
-
-        If authHeaderSet OrElse AutoLogon Then
-            If Not WebAuthClient.SetRequestAuth(httpRequest) Then
-                Return HttpStatusCode.Unauthorized
-            End If
-        End If
 
         Try
             Try
