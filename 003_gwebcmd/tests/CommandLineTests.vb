@@ -2,10 +2,7 @@
 ''' Issue 2: gwebcmd starts, prints its help and rejects bad arguments with exit code 2.
 ''' </summary>
 Public Class CommandLineTests
-
-    Private Shared Function Run(ByRef output As String, ParamArray args() As String) As Integer
-        Return RunGwebcmd(Path.GetTempPath(), output, args)
-    End Function
+    Inherits WorkFolderTests
 
     <Fact>
     Public Sub NoArguments_ShortHelp_Exit1()

@@ -3,20 +3,7 @@
 ''' they rest on (ParserCsv.ReadData, ArrayToCsvConverter, the option-chain dates of ParserJson).
 ''' </summary>
 Public Class TextToCsvTests
-
-    Private ReadOnly folder As String = NewFolder()
-
-    Private Function Run(ByRef output As String, ParamArray args() As String) As Integer
-        Return RunGwebcmd(folder, output, args)
-    End Function
-
-    Private Sub Write(name As String, text As String)
-        File.WriteAllText(Path.Combine(folder, name), text)
-    End Sub
-
-    Private Function Read(name As String) As String
-        Return File.ReadAllText(Path.Combine(folder, name))
-    End Function
+    Inherits WorkFolderTests
 
     <Theory>
     <InlineData("in.csv", "Name;Price\r\n""Pear; green"";2.5\r\n""Say """"hi"""""";3\r\n", "2", """Name"";""Price""\r\n""Pear; green"";2.5\r\n""Say """"hi"""""";3\r\n")>

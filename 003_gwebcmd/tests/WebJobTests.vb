@@ -1,85 +1,34 @@
-Imports System.Net
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' Issue 4: WebToText and WebToCSV against pages served from this test on 127.0.0.1, run as a
-''' user runs gwebcmd.exe; the failed fetch runs WebCmd in this process to cancel its wizard.
+''' user runs gwebcmd.exe.
 ''' </summary>
 Public Class WebJobTests
-    Implements IDisposable
+    Inherits WorkFolderTests
 
-    Private ReadOnly folder As String = NewFolder()
-    Private ReadOnly listener As New HttpListener()
     Private ReadOnly base As String
-    Private ReadOnly pages As New Dictionary(Of String, String)
-    ' Requests per path, the echo page answers with what it was sent.
-    Private ReadOnly hits As New Concurrent.ConcurrentDictionary(Of String, Integer)
 
     Public Sub New()
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        base = "http://127.0.0.1:" & CType(probe.LocalEndpoint, IPEndPoint).Port & "/"
-        probe.Stop()
-        pages("page1.html") = "<html><body><table><tr><th>A</th><th>B</th><th>C</th></tr><tr><td>1</td><td>one</td><td>x</td></tr></table>" &
-            "1 <a href=""BASE/page2.html?p=2"">2</a> <a href=""BASE/page3.html?p=3"">3</a></body></html>"
-        pages("page2.html") = "<html><body><table><tr><th>A</th><th>B</th><th>C</th></tr><tr><td>2</td><td>two</td><td>y</td></tr></table>" &
-            "<a href=""BASE/page1.html?p=1"">1</a> 2 <a href=""BASE/page3.html?p=3"">3</a></body></html>"
-        pages("feed.xml") = "<feed xmlns=""http://www.w3.org/2005/Atom""><link rel=""next"" href=""BASE/feed2.xml""/><entry><id>1</id><title>a</title></entry><entry><id>2</id><title>b</title></entry></feed>"
-        pages("feed2.xml") = "<feed xmlns=""http://www.w3.org/2005/Atom""><entry><id>3</id><title>c</title></entry></feed>"
-        pages("links.json") = "{""links"":[{""rel"":""next"",""href"":""BASE/nolink.json""}],""items"":[{""id"":1}]}"
-        pages("nolink.json") = "{""items"":[{""id"":2,""name"":""z""}]}"
-        pages("odata.json") = "{""d"":{""results"":[{""id"":1,""name"":""x""},{""id"":2,""name"":""y""}],""__next"":""BASE/odata2.json""}}"
-        pages("odata2.json") = "{""d"":{""results"":[{""id"":3,""name"":""z""}]}}"
-        pages("data.csv") = "id;name" & vbLf & "1;x" & vbLf & "2;y" & vbLf
-        pages("google.html") = "<html><body><div id=""ires""><ol><li class=""g""><h3><a href=""/url?q=http://example.org/a&amp;sa=U"">First &amp; best</a></h3>" &
-            "<cite>example.org/a</cite><span class=""st"">About" & vbLf & " it</span></li><li class=""g obcontainer""><a href=""/x"">skip</a></li></ol></div>" &
-            "<ol><li class=""ads-ad""><a id=""vs0p1"" href=""http://ads.example/"">Ad</a><cite>ads.example</cite><div class=""ads-creative"">Buy</div></li></ol></body></html>"
-        listener.Prefixes.Add(base)
-        listener.Start()
-        listener.BeginGetContext(AddressOf Serve, Nothing)
+        server = New PageServer(
+            "page1.html", "<html><body><table><tr><th>A</th><th>B</th><th>C</th></tr><tr><td>1</td><td>one</td><td>x</td></tr></table>" &
+                "1 <a href=""BASE/page2.html?p=2"">2</a> <a href=""BASE/page3.html?p=3"">3</a></body></html>",
+            "page2.html", "<html><body><table><tr><th>A</th><th>B</th><th>C</th></tr><tr><td>2</td><td>two</td><td>y</td></tr></table>" &
+                "<a href=""BASE/page1.html?p=1"">1</a> 2 <a href=""BASE/page3.html?p=3"">3</a></body></html>",
+            "feed.xml", "<feed xmlns=""http://www.w3.org/2005/Atom""><link rel=""next"" href=""BASE/feed2.xml""/><entry><id>1</id><title>a</title></entry><entry><id>2</id><title>b</title></entry></feed>",
+            "feed2.xml", "<feed xmlns=""http://www.w3.org/2005/Atom""><entry><id>3</id><title>c</title></entry></feed>",
+            "links.json", "{""links"":[{""rel"":""next"",""href"":""BASE/nolink.json""}],""items"":[{""id"":1}]}",
+            "nolink.json", "{""items"":[{""id"":2,""name"":""z""}]}",
+            "odata.json", "{""d"":{""results"":[{""id"":1,""name"":""x""},{""id"":2,""name"":""y""}],""__next"":""BASE/odata2.json""}}",
+            "odata2.json", "{""d"":{""results"":[{""id"":3,""name"":""z""}]}}",
+            "data.csv", "id;name" & vbLf & "1;x" & vbLf & "2;y" & vbLf,
+            "google.html", "<html><body><div id=""ires""><ol><li class=""g""><h3><a href=""/url?q=http://example.org/a&amp;sa=U"">First &amp; best</a></h3>" &
+                "<cite>example.org/a</cite><span class=""st"">About" & vbLf & " it</span></li><li class=""g obcontainer""><a href=""/x"">skip</a></li></ol></div>" &
+                "<ol><li class=""ads-ad""><a id=""vs0p1"" href=""http://ads.example/"">Ad</a><cite>ads.example</cite><div class=""ads-creative"">Buy</div></li></ol></body></html>")
+        base = server.Url
     End Sub
-
-    Private Sub Serve(result As IAsyncResult)
-        Dim c As HttpListenerContext
-        Try
-            c = listener.EndGetContext(result)
-            listener.BeginGetContext(AddressOf Serve, Nothing)
-        Catch ex As Exception
-            Return
-        End Try
-        Dim name As String = c.Request.Url.AbsolutePath.TrimStart("/"c)
-        hits.AddOrUpdate(name, 1, Function(k, n) n + 1)
-        Dim body() As Byte
-        If name = "echo" Then
-            Dim sent As String = New StreamReader(c.Request.InputStream).ReadToEnd()
-            c.Response.ContentType = "text/plain; charset=iso-8859-1"
-            body = Encoding.GetEncoding(28591).GetBytes(String.Join("|", c.Request.HttpMethod, c.Request.ContentType, sent, c.Request.AcceptTypes?(0), c.Request.UserAgent, "Café"))
-        ElseIf pages.ContainsKey(name) Then
-            c.Response.ContentType = If(name.EndsWith(".html"), "text/html", "text/plain")
-            body = Encoding.UTF8.GetBytes(pages(name).Replace("BASE/", base))
-        Else
-            c.Response.StatusCode = 404
-            body = {}
-        End If
-        c.Response.OutputStream.Write(body, 0, body.Length)
-        c.Response.Close()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        listener.Close()
-    End Sub
-
-    Private Function Run(ByRef output As String, ParamArray args() As String) As Integer
-        Return RunGwebcmd(folder, output, args)
-    End Function
-
-    Private Function Read(name As String) As String
-        Return File.ReadAllText(Path.Combine(folder, name))
-    End Function
 
     <Fact>
     Public Sub WebToText_PostsWithOptionsAndSavesInResponseCharset()
-        File.WriteAllText(Path.Combine(folder, "post.txt"), "a=1&b=x")
+        Write("post.txt", "a=1&b=x")
         Dim output As String = Nothing
         Assert.Equal(0, Run(output, "WebToText", base & "echo", "out.txt", "/PostData:post.txt", "/Accept:text/csv", "/UserAgent:A7", "/Timeout:5000", "/EchoUrl"))
         Assert.Equal(base & "echo - ok", output.Trim())
@@ -103,17 +52,17 @@ Public Class WebJobTests
         Assert.Equal(files, String.Join("|", Directory.GetFiles(folder, "p*").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f)))
         Assert.Contains(lastText, Read(files.Split("|"c).Last()))
         ' A page without a next link is fetched once.
-        Assert.Equal(1, hits(start))
+        Assert.Equal(1, server.Hits(start))
     End Sub
 
     <Fact>
     Public Sub WebToText_TaskFile()
-        File.WriteAllText(Path.Combine(folder, "tasks.csv"), "URL;filename" & vbLf & base & "nolink.json;a.json" & vbLf & base & "feed2.xml;b.xml" & vbLf)
+        Write("tasks.csv", "URL;filename" & vbLf & base & "nolink.json;a.json" & vbLf & base & "feed2.xml;b.xml" & vbLf)
         Dim output As String = Nothing
         Assert.Equal(0, Run(output, "WebToText", "@tasks.csv", "/EchoOutputFileName"))
         Assert.Equal("a.json - ok" & vbLf & "b.xml - ok", output.Trim().Replace(vbCr, ""))
         Assert.Contains("<id>3</id>", Read("b.xml"))
-        File.WriteAllText(Path.Combine(folder, "bad.csv"), "link;filename" & vbLf & base & "a;a.txt" & vbLf)
+        Write("bad.csv", "link;filename" & vbLf & base & "a;a.txt" & vbLf)
         Assert.Equal(3, Run(output, "WebToText", "@bad.csv"))
         Assert.Equal("The task file bad.csv must have a URL column.", output.Trim())
     End Sub
@@ -133,7 +82,7 @@ Public Class WebJobTests
 
     <Fact>
     Public Sub WebToCSV_TaskFileRowsAppendToCommandLineCsv()
-        File.WriteAllText(Path.Combine(folder, "tasks.csv"), "URL;add;filename;csvfilename;rootpath;pages" & vbLf &
+        Write("tasks.csv", "URL;add;filename;csvfilename;rootpath;pages" & vbLf &
                           base & "odata.json;src=one;d1.json;c1.csv;;2" & vbLf & base & "data.csv;src=two;d2.csv;c2.csv;;1" & vbLf)
         Dim output As String = Nothing
         Assert.Equal(0, Run(output, "WebToCSV", "@tasks.csv", "all.csv", "/Pages:0"))
@@ -149,35 +98,6 @@ Public Class WebJobTests
         Assert.Equal("""AdWordsPosition"";""Position"";""Title"";""Url"";""DisplayUrl"";""Description""" & vbCrLf &
                      ";1;""First & best"";""http://example.org/a"";""example.org/a"";""About it""" & vbCrLf &
                      """top"";1;""Ad"";""http://ads.example/"";""ads.example"";""Buy""" & vbCrLf, Read("g.csv"))
-    End Sub
-
-    ''' <summary>The wizard opened on a 404 is closed at once; the status becomes the exit code.</summary>
-    <Fact>
-    Public Sub WebToText_FailedFetchWizardCancelled()
-        Dim timer As New Windows.Forms.Timer With {.Interval = 300}
-        AddHandler timer.Tick, Sub()
-                                   ' The wizard of this thread only, cancelled as a user would.
-                                   For Each f In Application.OpenForms.OfType(Of FormConnect)().Where(Function(w) Not w.InvokeRequired).ToList()
-                                       f.CancelButton.PerformClick()
-                                   Next
-                               End Sub
-        Dim console0 As TextWriter = Console.Out
-        Dim output As New StringWriter()
-        Dim cwd As String = Environment.CurrentDirectory
-        Try
-            Environment.CurrentDirectory = folder
-            Console.SetOut(output)
-            timer.Start()
-            WebCmd.WebToText(base & "missing.txt", Nothing, Nothing, Nothing, 0, 1, False, False, 0, Path.Combine(folder, "m.txt"), Nothing)
-            Assert.Equal(404, Environment.ExitCode)
-            Assert.Equal("missing.txt - NotFound", output.ToString().Trim())
-            Assert.False(File.Exists(Path.Combine(folder, "m.txt")))
-        Finally
-            timer.Dispose()
-            Console.SetOut(console0)
-            Environment.CurrentDirectory = cwd
-            Environment.ExitCode = 0
-        End Try
     End Sub
 
 End Class

@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Net
 Imports System.Threading
 Imports System.Windows.Forms
 Imports SignInService
@@ -10,54 +9,15 @@ Imports SignInService
 ''' </summary>
 <Collection("SignOn")>
 Public Class WizardTests
-
-    ''' <summary>
-    ''' Serves fixed pages on 127.0.0.1 (path → body; other paths 404) until disposed.
-    ''' </summary>
-    Private Class Pages
-        Implements IDisposable
-        Private ReadOnly Listener As New HttpListener
-        Friend ReadOnly Root As String
-        Friend Sub New(pages As Dictionary(Of String, String))
-            Root = "http://127.0.0.1:" & FreePort() & "/"
-            Listener.Prefixes.Add(Root)
-            Listener.Start()
-            Dim t As New Thread(Sub()
-                                    Do
-                                        Dim c As HttpListenerContext
-                                        Try
-                                            c = Listener.GetContext()
-                                        Catch ex As Exception
-                                            Exit Do
-                                        End Try
-                                        Dim body As String = Nothing
-                                        If Not pages.TryGetValue(c.Request.Url.AbsolutePath, body) Then c.Response.StatusCode = 404 : body = ""
-                                        Dim bytes = Encoding.UTF8.GetBytes(body)
-                                        c.Response.OutputStream.Write(bytes, 0, bytes.Length)
-                                        c.Response.Close()
-                                    Loop
-                                End Sub) With {.IsBackground = True}
-            t.Start()
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Listener.Close()
-        End Sub
-    End Class
-
-    Private Shared Function FreePort() As Integer
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-    End Function
+    Inherits WorkFolderTests
 
     Private Shared Wizard As FormConnect
     Private Shared MessageText As String
 
     ''' <summary>
-    ''' Runs WebToText for url in a new folder on a new UI thread (culture as given) and returns its
-    ''' exit code. Each timer tick retries the current step until it returns True; a message box is
-    ''' read into MessageText and closed. After 30 s every form is closed.
+    ''' Runs WebToText for url to output, in its folder, on a new UI thread (culture as given) and
+    ''' returns its exit code. Each timer tick retries the current step until it returns True; a
+    ''' message box is read into MessageText and closed. After 30 s every form is closed.
     ''' </summary>
     Private Shared Function Drive(url As String, noLogon As Boolean, reLogon As Boolean, output As String, culture As String, ParamArray steps() As Func(Of Boolean)) As Integer
         Dim failure As Exception = Nothing
@@ -119,23 +79,17 @@ Public Class WizardTests
         Return Wizard.Controls.Find(name, True)(0)
     End Function
 
-    Private Shared Function NewOutput() As String
-        Dim folder = Path.Combine(Path.GetTempPath(), "gwebcmd-wizard-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Return Path.Combine(folder, "out.txt")
-    End Function
-
     <Fact>
     Public Sub ReLogon_WizardDiscoversServiceUrlAndMetadata_FinishFetches()
         Dim metadata = "<?xml version=""1.0""?><edmx:Edmx xmlns:edmx=""http://schemas.microsoft.com/ado/2007/06/edmx""/>"
-        Using site As New Pages(New Dictionary(Of String, String) From {{"/svc/$metadata", metadata}, {"/svc/Items", "{""d"":[1]}"}})
-            Dim url = site.Root & "svc/Items"
-            Dim output = NewOutput()
+        Using site As New PageServer("svc/$metadata", metadata, "svc/Items", "{""d"":[1]}")
+            Dim url = site.Url & "svc/Items"
+            Dim output = Path.Combine(folder, "out.txt")
             Assert.Equal(0, Drive(url, False, True, output, "en-US",
                   Function() Find("ComboBoxServiceUrl").Text <> "",
                   Function()
                       Assert.Equal(url, Find("ComboBoxUrl").Text)
-                      Assert.Equal(site.Root & "svc/", Find("ComboBoxServiceUrl").Text)
+                      Assert.Equal(site.Url & "svc/", Find("ComboBoxServiceUrl").Text)
                       Assert.True(Wizard.ConnectionData.Connection.HasMetadata)
                       CType(Find("ButtonFinish"), Button).PerformClick()
                       Return True
@@ -152,7 +106,7 @@ Public Class WizardTests
     Public Sub ProtectedUrl_ChooseProviderAndScope_TestSignsOn_FinishFetches()
         Dim service As New SignInServer(FreePort(), New Dictionary(Of String, String), New Dictionary(Of String, String) From {{"app1", "sec1"}}, 3600)
         service.Start()
-        Dim output = NewOutput()
+        Dim output = Path.Combine(folder, "out.txt")
         service.SaveProviders(Path.Combine(Path.GetDirectoryName(output), "UserOAuthProviders.txt"), "app1", "sec1")
         Dim languages = Path.Combine(Path.GetDirectoryName(New Uri(GetType(WebCmd).Assembly.CodeBase).LocalPath), "Languages")
         Directory.CreateDirectory(languages)
@@ -198,7 +152,7 @@ Public Class WizardTests
         Dim service As New SignInServer(FreePort(), New Dictionary(Of String, String), New Dictionary(Of String, String), 3600)
         service.Start()
         Try
-            Dim output = NewOutput()
+            Dim output = Path.Combine(folder, "out.txt")
             Assert.Equal(401, Drive(service.BaseUrl & "o2wizard/items", True, False, output, "en-US",
                   Function() Not Find("LabelDiscovering").Visible,
                   Function()
