@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.Windows.Forms
 
 ''' <summary>
 ''' The application's help file: &lt;baseName&gt;.&lt;culture&gt;.chm, &lt;baseName&gt;.&lt;language&gt;.chm or

@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Windows.Forms
 
 ''' <summary>
 ''' What the tests share: the built gwebcmd.exe run under mono (MONO_IOMAP=all) as a user runs it,

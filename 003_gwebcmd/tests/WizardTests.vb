@@ -1,6 +1,5 @@
 Imports System.Globalization
 Imports System.Threading
-Imports System.Windows.Forms
 Imports SignInService
 
 ''' <summary>
