@@ -19,6 +19,18 @@ Public Class TextToCsvTests
         Assert.Equal(expected.Replace("\r\n", vbCrLf), Read("out.csv"))
     End Sub
 
+    <Theory>
+    <InlineData("in.xml", "<root><item><id>1</id><desc>a <b>bold</b> word</desc><addr><street>Main St</street><city>Oslo</city></addr><note>n1</note></item></root>",
+                "/IgnoredTags:b", "/CollapsedNodes:addr", "/SkippedNodes:note", """id"";""desc"";""addr""\r\n1;""a bold word"";""Main St Oslo""\r\n")>
+    <InlineData("in.json", "{""items"":[{""id"":1,""addr"":{""city"":""Oslo""}}],""other"":[{""k"":7,""z"":1}]}",
+                "/RootPath:other", "/SkippedNodes:z", "/EchoUrl", """k""\r\n7\r\n")>
+    Public Sub TextToCSV_ParserOptions(name As String, text As String, option1 As String, option2 As String, option3 As String, expected As String)
+        Write(name, text)
+        Dim output As String = Nothing
+        Assert.Equal(0, Run(output, "TextToCSV", name, "out.csv", option1, option2, option3))
+        Assert.Equal(expected.Replace("\r\n", vbCrLf), Read("out.csv"))
+    End Sub
+
     <Fact>
     Public Sub TextToCSV_FormatOptions()
         Write("in.csv", "Name;Day" & vbCrLf & "O'Neil Café;2024-02-03" & vbCrLf)
