@@ -123,18 +123,16 @@ Friend MustInherit Class CommandLine
   End Function
 
   ''' <summary>
-  ''' Without a file name the text goes to the console; without an encoding it is written as UTF-8.
+  ''' As AppendAllText, into a new file.
   ''' </summary>
   Public Shared Sub WriteAllText(ByVal fileName As String, ByVal text As String, ByVal encoding As Encoding)
-    If String.IsNullOrEmpty(fileName) Then
-      Console.Write(text)
-    ElseIf encoding Is Nothing Then
-      IO.File.WriteAllText(fileName, text)
-    Else
-      IO.File.WriteAllText(fileName, text, encoding)
-    End If
+    If Not String.IsNullOrEmpty(fileName) Then IO.File.Delete(fileName)
+    AppendAllText(fileName, text, encoding)
   End Sub
 
+  ''' <summary>
+  ''' Without a file name the text goes to the console; without an encoding it is written as UTF-8.
+  ''' </summary>
   Public Shared Sub AppendAllText(ByVal fileName As String, ByVal text As String, ByVal encoding As Encoding)
     If String.IsNullOrEmpty(fileName) Then
       Console.Write(text)
