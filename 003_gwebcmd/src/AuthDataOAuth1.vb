@@ -530,8 +530,8 @@ NotInheritable Class OAuthBase
         param.Remove(0, 1)
 
         Dim [paramArray] As String() = param.ToString().Split("&"c)
-        ' Sorts whole "key=value" strings, so equal keys are ordered by value.
-        Array.Sort([paramArray])
+        ' Sorts whole "key=value" strings in byte order, as OAuth 1.0a asks, so equal keys are ordered by value.
+        Array.Sort([paramArray], StringComparer.Ordinal)
         normalizedParameters = String.Join("&", [paramArray])
 
         normalizedUrl = GetNormalizedUrl(url)

@@ -64,7 +64,7 @@ Friend MustInherit Class CommandLine
     ' The mode is the first parameter after the program, by its name in Modes.
     Dim modeProperty As PropertyInfo = Me.GetType().GetProperty("Mode")
     Dim modeName As String = Me(1)
-    If modeProperty IsNot Nothing AndAlso Not String.IsNullOrEmpty(modeName) AndAlso Char.IsLetter(modeName(0)) AndAlso
+    If modeProperty IsNot Nothing AndAlso Not String.IsNullOrEmpty(modeName) AndAlso
        [Enum].GetNames(modeProperty.PropertyType).Contains(modeName, StringComparer.OrdinalIgnoreCase) Then
       modeProperty.SetValue(Me, [Enum].Parse(modeProperty.PropertyType, modeName, True), Nothing)
     End If
@@ -146,8 +146,10 @@ Friend MustInherit Class CommandLine
   ''' <summary>
   ''' The output name as given; when it is empty, the input name with the extension .csv (a.csv gives
   ''' a.csv.csv); a "*" in it stands for the input name without its extension (for example out/*.csv).
+  ''' Without an input name the output name stays as given, so with neither the CSV goes to the console.
   ''' </summary>
   Public Shared Function GetOutputFileName(ByVal inputFileName As String, ByVal outputFileName As String) As String
+    If String.IsNullOrEmpty(inputFileName) Then Return outputFileName
     If String.IsNullOrEmpty(outputFileName) Then
       outputFileName = IO.Path.ChangeExtension(inputFileName, ".csv")
       Return If(String.Equals(outputFileName, inputFileName, StringComparison.OrdinalIgnoreCase), inputFileName & ".csv", outputFileName)

@@ -333,7 +333,7 @@ Friend NotInheritable Class WebCmd
                 Dim pageFileName As String
                 ' Pages of a multi-page run get numbered file names. A run that yields a single
                 ' page keeps the plain name.
-                If pages > 1 AndAlso Not String.IsNullOrEmpty(nextUrl) Then
+                If pages > 1 AndAlso Not String.IsNullOrEmpty(nextUrl) AndAlso Not usedUrls.Contains(nextUrl) Then
                     pageFileName = WebDataLoad.GetPageFileName(fileName, pageNumber)
                 ElseIf pageNumber > 1 Then
                     pageFileName = WebDataLoad.GetPageFileName(fileName, pageNumber)

@@ -5,7 +5,7 @@ Public Class SignOnCollection
 End Class
 
 ''' <summary>
-''' Issue 5: WebToText signs on to the stand-in sign-in service (stubs/SignInService) by user and
+''' WebToText signs on to the stand-in sign-in service (stubs/SignInService) by user and
 ''' password, OAuth 2 (client credentials, code, token), OAuth 1.0a and a forms login; the sign-in
 ''' is saved in UserAuthData.txt for the next run. Dialogs are answered by a timer on the test
 ''' thread; runs without dialogs use the built gwebcmd.exe.
@@ -85,29 +85,40 @@ Public Class SignOnTests
         Dim service = StartService()
         Try
             service.SaveProviders(Path.Combine(folder, "UserOAuthProviders.txt"), "app1", "sec1")
-            ' The query also checks that a token in the URL is joined with "&".
-            Assert.Equal(0, Run(Nothing, "WebToText", service.BaseUrl & area & "/items?n=2", "out.txt"))
-            Assert.Contains("""SignedInAs"":""app1""", File.ReadAllText(Path.Combine(folder, "out.txt")))
+            ' The query also checks that a token in the URL is joined with "&", and that OAuth 1.0a
+            ' signs its names in byte order (Zeta before alpha).
+            Assert.Equal(0, Run(Nothing, "WebToText", service.BaseUrl & area & "/items?Zeta=1&alpha=2", "out.txt"))
+            Dim data = File.ReadAllText(Path.Combine(folder, "out.txt"))
+            For Each row In {"""Item"":""Zeta"",""Value"":""1""", """Item"":""alpha"",""Value"":""2"""}
+                Assert.Contains("{""Path"":""/" & area & "/items""," & row & ",""SignedInAs"":""app1""}", data)
+            Next
             Assert.Contains(savedAs, File.ReadAllText(Path.Combine(folder, "UserAuthData.txt")))
         Finally
             service.Stop()
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The login page is sent with its own "Sign in" button, shown by the browser control; a wrong
+    ''' password brings the page back.
+    ''' </summary>
     <Fact>
     Public Sub Forms_LogsInThroughBrowser_SendsCookie()
         Dim service = StartService()
         Try
+            Dim tries = 0
             Dim status = RunWebToText(folder, service.BaseUrl & "forms/items?n=2", Nothing,
                                       Function(f)
                                           Dim fields = f.Controls.Find("user", True)
                                           If fields.Length = 0 Then Return False
+                                          tries += 1
                                           fields(0).Text = "alice"
-                                          f.Controls.Find("password", True)(0).Text = "pw1"
-                                          CType(f.Controls.Find("ButtonSubmit", True)(0), Button).PerformClick()
-                                          Return True
+                                          f.Controls.Find("password", True)(0).Text = If(tries = 1, "wrong", "pw1")
+                                          fields(0).Parent.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Sign in").PerformClick()
+                                          Return tries = 2
                                       End Function)
             Assert.Equal(0, status)
+            Assert.Equal(1, service.Refused)
             Assert.Contains("""SignedInAs"":""alice""", File.ReadAllText(Path.Combine(folder, "out.txt")))
             Assert.Contains("AuthDataForms{", File.ReadAllText(Path.Combine(folder, "UserAuthData.txt")))
         Finally

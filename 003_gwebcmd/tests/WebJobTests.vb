@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 4: WebToText and WebToCSV against pages served from this test on 127.0.0.1, run as a
+''' WebToText and WebToCSV against pages served from this test on 127.0.0.1, run as a
 ''' user runs gwebcmd.exe.
 ''' </summary>
 Public Class WebJobTests
@@ -44,7 +44,7 @@ Public Class WebJobTests
     <InlineData("page1.html", "p.html", "p-01.html|p-02.html", "<td>two</td>")>
     <InlineData("feed.xml", "p.xml", "p-01.xml|p-02.xml", "<title>c</title>")>
     <InlineData("links.json", "p.json", "p-01.json|p-02.json", """name"":""z""")>
-    <InlineData("nolink.json", "p.json", "p-01.json", """name"":""z""")>
+    <InlineData("nolink.json", "p.json", "p.json", """name"":""z""")>
     Public Sub WebToText_PagesFollowNextLinks(start As String, name As String, files As String, lastText As String)
         Dim output As String = Nothing
         ' Unlicensed, /Pages:5 stays at 2.
@@ -78,6 +78,14 @@ Public Class WebJobTests
         Assert.Equal(expected.Replace("|", vbCrLf), Read("out.csv"))
         Assert.Equal("out.csv - " & (expected.Split("|"c).Length - 2) & " rows", output.Trim())
         Assert.True(File.Exists(Path.Combine(folder, If(start = "data.csv", "raw.txt", "raw-02.txt"))))
+    End Sub
+
+    <Fact>
+    Public Sub WebToCSV_WithoutFileNames_WritesTheCsvToStdout()
+        Dim output As String = Nothing
+        Assert.Equal(0, Run(output, "WebToCSV", base & "data.csv"))
+        Assert.Equal("""id"";""name""" & vbCrLf & "1;""x""" & vbCrLf & "2;""y""" & vbCrLf, output)
+        Assert.Empty(Directory.GetFiles(folder, "*csv"))
     End Sub
 
     <Fact>

@@ -7,7 +7,8 @@ Imports System.Text
 Imports System.Threading
 
 ''' <summary>
-''' HttpListener on http://127.0.0.1:port/. Data areas (GET/HEAD, JSON rows naming who signed in):
+''' HttpListener on http://127.0.0.1:port/. Data areas (GET/HEAD, JSON rows of the request's path
+''' and query values, each naming who signed in):
 ''' /basic/* Basic user; /o1/* OAuth 1.0a HMAC-SHA1 header; /o2*/ OAuth 2 Bearer header or
 ''' access_token query; /forms/* session cookie, else 302 to /login. Sign-in endpoints:
 ''' /oauth1/request_token, /oauth1/authorize, /oauth1/access_token, /oauth2/authorize,
@@ -127,7 +128,7 @@ Public Class SignInServer
               Return
             End If
             If who IsNot Nothing Then
-              Reply(response, 200, "application/json", "[{""Item"":""alpha"",""Value"":1,""SignedInAs"":""" & who & """},{""Item"":""beta"",""Value"":2,""SignedInAs"":""" & who & """}]", request.HttpMethod = "HEAD")
+              Reply(response, 200, "application/json", DataRows(path, query, who), request.HttpMethod = "HEAD")
             End If
         End Select
       End SyncLock
@@ -139,6 +140,15 @@ Public Class SignInServer
       End Try
     End Try
   End Sub
+
+  ''' <summary>
+  ''' The rows a data area answers: one for each query value (one without a query), each with the
+  ''' path, the value's name and value, and who signed in.
+  ''' </summary>
+  Private Shared Function DataRows(path As String, query As Dictionary(Of String, String), who As String) As String
+    Dim values = If(query.Count = 0, {New KeyValuePair(Of String, String)("", "")}, query.ToArray())
+    Return Newtonsoft.Json.JsonConvert.SerializeObject(values.Select(Function(p) New With {.Path = path, .Item = p.Key, .Value = p.Value, .SignedInAs = who}))
+  End Function
 
   ''/ Basic
 
