@@ -1,13 +1,13 @@
 ' Stand-in for System.Windows.Forms.WebBrowser, HtmlDocument, HtmlElement and HtmlElementCollection (no engine under Mono); parsing by HtmlAgilityPack.
-Imports System.Linq
 Imports HtmlAgilityPack
 
 ''' <summary>
-''' Holds a parsed document in place of the browser control. Compiled into gwebcmd, so these types
-''' shadow the Windows Forms ones for the code of this namespace.
+''' The browser control: holds a parsed document (this file), loads pages (WebBrowserNavigation.vb)
+''' and shows them (WebBrowserPage.vb). Compiled into gwebcmd, so these types shadow the Windows
+''' Forms ones for the code of this namespace. As a control, it needs a display under Mono.
 ''' </summary>
 Partial Friend Class WebBrowser
-  Inherits ComponentModel.Component
+  Inherits FlowLayoutPanel
 
   Private doc As HtmlDocument
 

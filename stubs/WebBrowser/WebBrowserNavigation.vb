@@ -1,4 +1,4 @@
-' Stand-in for the navigation part of System.Windows.Forms.WebBrowser (no engine under Mono): loads pages over HTTP with cookies, follows redirects, raises Navigating and DocumentCompleted.
+' Stand-in for the navigation part of System.Windows.Forms.WebBrowser (no engine under Mono): loads pages over HTTP with cookies, follows redirects, shows the page, raises Navigating and DocumentCompleted.
 Imports System.Net
 
 Partial Friend Class WebBrowser
@@ -74,6 +74,7 @@ Partial Friend Class WebBrowser
       DocumentText = text
       doc.Cookies = cookies
       doc.Address = url
+      ShowPage()
       RaiseEvent DocumentCompleted(Me, New WebBrowserDocumentCompletedEventArgs(url))
       Return
     Loop
