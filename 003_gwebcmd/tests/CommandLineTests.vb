@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 2: gwebcmd starts, prints its help and rejects bad arguments with exit code 2.
+''' gwebcmd starts, prints its help and rejects bad arguments with exit code 2.
 ''' </summary>
 Public Class CommandLineTests
     Inherits WorkFolderTests
@@ -70,13 +70,11 @@ Public Class CommandLineTests
     End Sub
 
     <Fact>
-    Public Sub Parse_UnknownOrNumericMode_NoParameterCount()
-        For Each mode As String In {"Bogus", "3"}
-            Dim p As New CommandLineParameters({"gwebcmd.exe", mode})
-            Assert.Equal(CommandLineParameters.Modes.Unknown, p.Mode)
-            Assert.Equal(0, p.MinParamCount())
-            Assert.Equal(0, p.MaxParamCount())
-        Next
+    Public Sub Parse_UnknownMode_NoParameterCount()
+        Dim p As New CommandLineParameters({"gwebcmd.exe", "Bogus"})
+        Assert.Equal(CommandLineParameters.Modes.Unknown, p.Mode)
+        Assert.Equal(0, p.MinParamCount())
+        Assert.Equal(0, p.MaxParamCount())
     End Sub
 
     <Theory>

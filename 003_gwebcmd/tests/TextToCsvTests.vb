@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 3: TextToCSV and CleanHtml on local files, run as a user runs gwebcmd.exe, and the rules
+''' TextToCSV and CleanHtml on local files, run as a user runs gwebcmd.exe, and the rules
 ''' they rest on (ParserCsv.ReadData, ArrayToCsvConverter, the option-chain dates of ParserJson).
 ''' </summary>
 Public Class TextToCsvTests

@@ -3,7 +3,7 @@ Imports System.Threading
 Imports SignInService
 
 ''' <summary>
-''' Issue 6: the connection wizard as WebToText opens it, driven by a timer on the wizard's own
+''' The connection wizard as WebToText opens it, driven by a timer on the wizard's own
 ''' thread, which also reads and closes message boxes. Sign-on goes to stubs/SignInService.
 ''' </summary>
 <Collection("SignOn")>

@@ -257,7 +257,7 @@ Public Class rdManager
             If String.IsNullOrEmpty(conn.ConnectionString) Then
                 Continue For
             End If
-            ' Entries not written in the program's own configuration file (machine.config) are skipped.
+            ' Entries inherited from machine.config, and not written in RealTimeToDB.exe.config, are skipped.
             If Not conn.ElementInformation.IsPresent Then
                 Continue For
             End If

@@ -12,9 +12,7 @@ Public Class DatabaseJobTests
     ''' </summary>
     Private Shared Sub QuotesTable(ByVal ParamArray symbols() As String)
         Exec("CREATE TABLE quotes (symbol varchar(20) PRIMARY KEY, last double NULL, updated datetime NULL)")
-        For Each symbol As String In symbols
-            Exec("INSERT INTO quotes (symbol) VALUES ('" & symbol & "')")
-        Next
+        AddSymbols("quotes", symbols)
         Fields("quotes", "symbol", Nothing, "last", Last, "updated", "=DATETIME()")
     End Sub
 
@@ -171,9 +169,7 @@ Public Class DatabaseJobTests
             Exec("CREATE TABLE t" & i & " (symbol varchar(20) PRIMARY KEY, last double NULL)", "INSERT INTO t" & i & " (symbol) VALUES ('AAA')")
             Fields("t" & i, "symbol", Nothing, "last", Last.Replace("Feed.Rtd", If(i = 2, "Second.Rtd", If(i = 3, "Third.Rtd", "Feed.Rtd"))))
         Next
-        For i As Integer = 1 To 24
-            Exec("INSERT INTO t1 (symbol) VALUES ('S" & i & "')")
-        Next
+        AddSymbols("t1", Enumerable.Range(1, 24).Select(Function(i) "S" & i).ToArray())
         Open()
         App.Click("ButtonServiceStart")
 

@@ -124,6 +124,21 @@ Public MustInherit Class TestProgram
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Rows of a table of rtdtest with the given symbols.
+    ''' </summary>
+    Friend Shared Sub AddSymbols(ByVal table As String, ByVal ParamArray values() As String)
+        Using connection As New MySqlConnection(ConnectionString)
+            connection.Open()
+            For Each symbol As String In values
+                Using command As New MySqlCommand("INSERT INTO `" & table & "` (symbol) VALUES (@symbol)", connection)
+                    command.Parameters.AddWithValue("@symbol", symbol)
+                    command.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+    End Sub
+
     Friend Shared Sub Exec(ByVal ParamArray statements() As String)
         Using connection As New MySqlConnection(ConnectionString)
             connection.Open()

@@ -10,15 +10,15 @@ Public Class WindowJobTests
     Inherits TestProgram
 
     <Fact>
-    Public Sub Window_OpensWithTitleMenusAsTheManagerSaysAndTimedLog()
-        Open("InstanceName=desk1", "DataProcessor=missing.dll")
+    Public Sub Window_OpensWithTitleAndMenusAsTheManagerSays()
+        Open("InstanceName=desk1")
 
         Assert.Equal("RealTimeToDB 2.0 - desk1", App.Prop("Text"))
         ' No tables: only Start; the Connection Manager (no gConnectionManager.exe) and the
         ' RealTimeToExcel menu (no realtimetoexcel.dll) are hidden.
         Assert.Equal("MenuItemServiceStart ButtonServiceStart", App.EnabledItems())
         Assert.Equal(New String() {"TableServices", "TextBoxLog"}, App.Visible("TableServices", "TextBoxLog", "MenuItemConnectionManager", "MenuItemRealTimeToExcel"))
-        Assert.Matches("^\d\d:\d\d:\d\d Data processor missing\.dll does not exists\r?\n$", App.Log())
+        Assert.Equal("", App.Log())
     End Sub
 
     <Fact>
@@ -93,7 +93,7 @@ Public Class WindowJobTests
 
     <Fact>
     Public Sub DataProcessor_MissingFileOrNoInterface_IsLogged()
-        Assert.Contains("Data processor nothere.dll does not exists", Open("DataProcessor=nothere.dll").Log())
+        Assert.Matches("^\d\d:\d\d:\d\d Data processor nothere\.dll does not exists\r?\n$", Open("DataProcessor=nothere.dll").Log())
 
         Open("DataProcessor=MySqlConnector.dll")
         Assert.Contains("Attaching data processor MySqlConnector.dll: The GaltarioRTD.IRDDataProcessor interface is not implemented", App.Log())

@@ -1,7 +1,6 @@
 ' Stands in for an RTD server (a host program implementing Excel's IRtdServer, created by its ProgID):
 ' ProgID "Feed.Rtd", whose topic values are the lines "Feed.Rtd|topic1!topic2=value" of the feed file
 ' (see FeedFile.vb).
-Imports System.Linq
 Imports System.Runtime.InteropServices
 Imports Microsoft.Office.Interop.Excel
 
