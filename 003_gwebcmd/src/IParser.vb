@@ -6,7 +6,8 @@ Friend Interface IParser
     Sub ParseText(text As String, ByRef arr As Object(,), ByRef nextUrl As String)
 
     ''' <summary>
-    ''' Sets nextUrl to the page after text, or to Nothing when there is none.
+    ''' Sets nextUrl to the page after text; when there is none, it is set to Nothing or keeps the
+    ''' value passed in.
     ''' </summary>
     Sub GetNextUrl(text As String, ByRef nextUrl As String)
 

@@ -60,20 +60,24 @@ Friend Class DbServer
             Me.Prefix = prefix
         End Sub
 
+        Private Function Query(ByVal name As String) As String
+            Return My.Resources.ResourceManager.GetString(Prefix & name, My.Resources.Culture)
+        End Function
+
         Friend Function GetQueryForRtdTables() As String
-            Return My.Resources.ResourceManager.GetString(Prefix & "GetQueryForRtdTables", My.Resources.Culture)
+            Return Query("GetQueryForRtdTables")
         End Function
 
         Friend Function GetRtdTables() As String
-            Return My.Resources.ResourceManager.GetString(Prefix & "GetRtdTables", My.Resources.Culture)
+            Return Query("GetRtdTables")
         End Function
 
         Friend Function GetQueryForRtdFields() As String
-            Return My.Resources.ResourceManager.GetString(Prefix & "GetQueryForRtdFields", My.Resources.Culture)
+            Return Query("GetQueryForRtdFields")
         End Function
 
         Friend Function GetRtdFields() As String
-            Return My.Resources.ResourceManager.GetString(Prefix & "GetRtdFields", My.Resources.Culture)
+            Return Query("GetRtdFields")
         End Function
     End Class
 End Class

@@ -65,14 +65,11 @@ Friend Class dbConnect
     ''' LastMessage.
     ''' </summary>
     Friend Function ExecuteReader(Of T)(ByVal sql As String, ByVal flag As Boolean, ByVal action As ReaderAction(Of T), ByRef context As T) As Boolean
-        Dim value As T = context
-        Dim result As Boolean = Execute(sql, Sub(command As DbCommand)
-                                                 Using reader As DbDataReader = command.ExecuteReader()
-                                                     action(reader, value)
-                                                 End Using
-                                             End Sub)
-        context = value
-        Return result
+        Return ExecuteCommand(sql, flag, Sub(command As DbCommand, ByRef value As T)
+                                             Using reader As DbDataReader = command.ExecuteReader()
+                                                 action(reader, value)
+                                             End Using
+                                         End Sub, context)
     End Function
 
     ''' <summary>

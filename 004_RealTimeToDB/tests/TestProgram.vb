@@ -111,28 +111,28 @@ Public MustInherit Class TestProgram
     ''' Rows of rtd_fields for a table of rtdtest, from pairs of column name and formula.
     ''' </summary>
     Friend Shared Sub Fields(ByVal table As String, ByVal ParamArray columnFormulas() As String)
-        Using connection As New MySqlConnection(ConnectionString)
-            connection.Open()
-            For i As Integer = 0 To columnFormulas.Length - 1 Step 2
-                Using command As New MySqlCommand("INSERT INTO rtd_fields (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, RTD_FORMULA) VALUES ('rtdtest', @table, @column, @formula)", connection)
-                    command.Parameters.AddWithValue("@table", table)
-                    command.Parameters.AddWithValue("@column", columnFormulas(i))
-                    command.Parameters.AddWithValue("@formula", columnFormulas(i + 1))
-                    command.ExecuteNonQuery()
-                End Using
-            Next
-        End Using
+        Insert("INSERT INTO rtd_fields (TABLE_SCHEMA, TABLE_NAME, COLUMN_NAME, RTD_FORMULA) VALUES ('rtdtest', @p0, @p1, @p2)",
+               Enumerable.Range(0, columnFormulas.Length \ 2).Select(Function(i) New Object() {table, columnFormulas(2 * i), columnFormulas(2 * i + 1)}))
     End Sub
 
     ''' <summary>
     ''' Rows of a table of rtdtest with the given symbols.
     ''' </summary>
     Friend Shared Sub AddSymbols(ByVal table As String, ByVal ParamArray values() As String)
+        Insert("INSERT INTO `" & table & "` (symbol) VALUES (@p0)", values.Select(Function(v) New Object() {v}))
+    End Sub
+
+    ''' <summary>
+    ''' Runs sql once for each set of values, passed as @p0, @p1, ...
+    ''' </summary>
+    Private Shared Sub Insert(ByVal sql As String, ByVal valueSets As IEnumerable(Of Object()))
         Using connection As New MySqlConnection(ConnectionString)
             connection.Open()
-            For Each symbol As String In values
-                Using command As New MySqlCommand("INSERT INTO `" & table & "` (symbol) VALUES (@symbol)", connection)
-                    command.Parameters.AddWithValue("@symbol", symbol)
+            For Each values As Object() In valueSets
+                Using command As New MySqlCommand(sql, connection)
+                    For i As Integer = 0 To values.Length - 1
+                        command.Parameters.AddWithValue("@p" & i, values(i))
+                    Next
                     command.ExecuteNonQuery()
                 End Using
             Next

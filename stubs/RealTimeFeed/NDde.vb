@@ -98,13 +98,11 @@ Namespace NDde.Client
         End Function
 
         ''' <summary>
-        ''' Raises Advise with the item's text each time its value changes.
+        ''' Raises Advise with the item's text each time its value changes; an item the feed does not
+        ''' serve fails as in Request.
         ''' </summary>
         Public Sub StartAdvise(ByVal item As String, ByVal format As Integer, ByVal hot As Boolean, ByVal timeout As Integer)
-            Dim value As String = Nothing
-            If Not CheckedFeed().TryGetValue(Prefix & item, value) Then
-                Throw New DdeException(String.Format("{0}|{1}!{2} is not served.", Service, Topic, item), DMLERR_NOTPROCESSED)
-            End If
+            Request(item, timeout)
             SyncLock Advised
                 Advised.Add(item)
             End SyncLock
