@@ -325,16 +325,16 @@ Friend NotInheritable Class DataCleaner
                         If invalidStrings.Contains(celltext) Then
                             dataArray(row, column) = Nothing
                         Else
-                            ' Only text with a comma after its first character goes through the
-                            ' detected style. Other text is read with the invariant culture, where
-                            ' a period is the decimal point.
+                            ' Text with a comma after its first character is parsed with
+                            ' NumberStyles.Any, other text as a plain number; both use the
+                            ' separators of the detected style.
                             index = celltext.IndexOf(","c)
                             If index > 0 Then
                                 If Double.TryParse(celltext, s, numberFormat, doubleValue) Then
                                     dataArray(row, column) = doubleValue
                                 End If
                             Else
-                                If Double.TryParse(celltext, NumberStyles.Number, CultureInfo.InvariantCulture, doubleValue) Then
+                                If Double.TryParse(celltext, NumberStyles.Number, numberFormat, doubleValue) Then
                                     dataArray(row, column) = doubleValue
                                 End If
                             End If

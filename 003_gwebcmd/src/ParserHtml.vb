@@ -252,7 +252,7 @@ Public Class ParserHtml
             ' Positions holds at most one entry per tag kind, the next occurrence of it. No
             ' two tag strings can match at the same character, so keys never collide.
             For Each kvp As KeyValuePair(Of TagType, String) In Tags
-                Dim i As Integer = text.IndexOf(kvp.Value, StringComparison.OrdinalIgnoreCase)
+                Dim i As Integer = IndexOfTag(kvp.Value, 0)
                 If i >= 0 Then Positions.Add(i, kvp.Key)
             Next
         End Sub
@@ -325,9 +325,21 @@ Public Class ParserHtml
             Dim searchText As String = Tags(CurrentTag)
             ' Only the next occurrence of the consumed tag kind is looked up; the other kinds
             ' keep the positions already found.
-            Dim i As Integer = Text.IndexOf(searchText, CurrentPosition + 1, StringComparison.OrdinalIgnoreCase)
+            Dim i As Integer = IndexOfTag(searchText, CurrentPosition + 1)
             If i >= 0 Then Positions.Add(i, CurrentTag)
             Return True
+        End Function
+
+        ''' <summary>
+        ''' The next tag from startIndex whose name ends where searchText does, so "&lt;th" does
+        ''' not find "&lt;thead" nor "&lt;/th" find "&lt;/thead".
+        ''' </summary>
+        Private Function IndexOfTag(ByVal searchText As String, ByVal startIndex As Integer) As Integer
+            Dim i As Integer = Text.IndexOf(searchText, startIndex, StringComparison.OrdinalIgnoreCase)
+            Do While i >= 0 AndAlso i + searchText.Length < Text.Length AndAlso Char.IsLetterOrDigit(Text(i + searchText.Length))
+                i = Text.IndexOf(searchText, i + 1, StringComparison.OrdinalIgnoreCase)
+            Loop
+            Return i
         End Function
 
         ''' <summary>
@@ -351,8 +363,9 @@ Public Class ParserHtml
         End Function
 
         ''' <summary>
-        ''' Returns the quoted value after name=, so colspan="3" gives "3". The name is matched
-        ''' case-sensitively, and when it is not followed by '=' the search restarts after it.
+        ''' Returns the value after name=, quoted or not, so colspan="3" and colspan=3 give "3".
+        ''' The name is matched case-sensitively, and when it is not followed by '=' the search
+        ''' restarts after it.
         ''' </summary>
         Private Shared Function GetAttributeValue(ByVal text As String, ByVal name As String) As String
             If String.IsNullOrEmpty(text) Then Return Nothing
@@ -372,6 +385,7 @@ Public Class ParserHtml
                         foundDelimiter = text(j)
                         Exit For
                     Case Else
+                        i = j
                         Exit For
                 End Select
             Next
@@ -380,7 +394,7 @@ Public Class ParserHtml
 
             If foundDelimiter = ChrW(0) Then foundDelimiter = " "c
             For j As Integer = i To (text.Length - 1)
-                If text(j) = foundDelimiter Then
+                If text(j) = foundDelimiter OrElse (foundDelimiter = " "c AndAlso text(j) = ">"c) Then
                     Return text.Substring(i, j - i)
                 End If
             Next
@@ -885,9 +899,10 @@ Public Class ParserHtml
                             ' ignore the last rows with only 1 column
                             ' usually contains "next page" link
                             Dim columnCount As Integer = 0
-                            For i As Integer = 1 To tableData.ColumnIndex
-                                ' This reads output columns 1 to ColumnIndex of the row just
-                                ' written; fewer than two filled cells withdraws the row.
+                            For i As Integer = 1 To Math.Min(tableData.ColumnIndex, arr.GetLength(0) - 1)
+                                ' This reads output columns 1 to ColumnIndex, at most the last
+                                ' output column, of the row just written; fewer than two filled
+                                ' cells withdraws the row.
                                 If Not String.IsNullOrEmpty(CStr(arr(i, parserData.OutputRowIndex))) Then columnCount += 1
                             Next
                             If (columnCount < 2) Then parserData.OutputRowIndex -= 1
@@ -945,6 +960,10 @@ Public Class ParserHtml
 
                                 If parserData.OutputRowIndex < arr.GetLength(1) Then
                                     arr(0, parserData.OutputRowIndex) = parserData.OutputRowIndex - 1
+                                    ' A slot left by a withdrawn row is cleared before it is reused.
+                                    For j As Integer = 1 To arr.GetLength(0) - 1
+                                        arr(j, parserData.OutputRowIndex) = Nothing
+                                    Next
                                 End If
                             End If
 

@@ -31,8 +31,9 @@ Partial Friend NotInheritable Class ParserJson
 
     ''' <summary>
     ''' One entry per distinct dotted property path. ValueCount counts scalar values, nulls
-    ''' included; RowCount counts objects in the latest array under the property; an
-    ''' OutputColumnIndex of 0 means the column is not written.
+    ''' included; RowCount counts objects in the latest array under the property; the counts
+    ''' and LastValue are those of the page read last. An OutputColumnIndex of 0 means the
+    ''' column is not written.
     ''' </summary>
     Private Class ColumnData
         Friend ColumnName As String
@@ -328,6 +329,12 @@ Partial Friend NotInheritable Class ParserJson
         Dim isNext As Boolean = False
 
         nextLinks.Clear()
+        ' Counts and last values start afresh on each pass, so they describe this page only.
+        For Each meta As ColumnData In metadata.Values
+            meta.RowCount = 0
+            meta.ValueCount = 0
+            meta.LastValue = Nothing
+        Next
         Dim jsonTextReader As JsonTextReader = Nothing
         Using stringReader As New StringReader(text)
             Try

@@ -48,6 +48,10 @@ Public Class ParserText
         ' making blank rows. Blank lines in the data are dropped too. The first remaining line is
         ' the header.
         Dim lines As String() = text.Split(Environment.NewLine.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+        ' Text of line breaks only has no header line; arr is left as it was.
+        If lines.Length = 0 Then Exit Sub
+        ' Shorter lines, e.g. with trailing spaces trimmed, are padded to the header's length.
+        lines = Array.ConvertAll(lines, Function(l) l.PadRight(lines(0).Length))
 
         Dim line As String
         Dim spaces As New HashSet(Of Integer)
@@ -132,7 +136,8 @@ Public Class ParserText
             For Each column In columns
                 col += 1
                 Dim value As String = If(column.Length = 0, line2.Substring(column.Start), line2.Substring(column.Start, column.Length)).Trim
-                arr(col, row) = value
+                ' An empty field is Nothing, as in ParserCsv, so a number column stays numeric.
+                arr(col, row) = If(value.Length = 0, Nothing, value)
             Next column
         Next line2
 

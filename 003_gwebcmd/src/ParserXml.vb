@@ -515,7 +515,7 @@ Friend Class ParserXml
                         If isEmptyElement Then column = metadata(column.ParentName)
                     Case XmlNodeType.EndElement
                         column = metadata(column.ParentName)
-                    Case XmlNodeType.Text
+                    Case XmlNodeType.Text, XmlNodeType.CDATA
                         value = reader.Value()
                         ReadValue(metadata, column, previousColumnData, value, arr, outputRowIndex, outputColIndex)
                 End Select

@@ -8,9 +8,15 @@ Public Class TextToCsvTests
     <Theory>
     <InlineData("in.csv", "Name;Price\r\n""Pear; green"";2.5\r\n""Say """"hi"""""";3\r\n", "2", """Name"";""Price""\r\n""Pear; green"";2.5\r\n""Say """"hi"""""";3\r\n")>
     <InlineData("in.json", "{""items"":[{""id"":1,""name"":""x""},{""id"":2,""name"":""y""}]}", "2", """id"";""name""\r\n1;""x""\r\n2;""y""\r\n")>
-    <InlineData("in.xml", "<root><item><id>1</id><name>x</name></item><item><id>2</id><name>y</name></item></root>", "2", """id"";""name""\r\n1;""x""\r\n2;""y""\r\n")>
+    <InlineData("in.xml", "<root><item><id>1</id><name>x</name></item><item><id>2</id><name><![CDATA[y]]></name></item></root>", "2", """id"";""name""\r\n1;""x""\r\n2;""y""\r\n")>
     <InlineData("in.html", "<html><body><table><tr><th>A</th><th>B</th><th>C</th></tr><tr><td>1</td><td>two</td><td>x</td></tr></table></body></html>", "1", """A"";""B"";""C""\r\n1;""two"";""x""\r\n")>
-    <InlineData("in.txt", "ID  NAME    QTY\n1   apple   10\n2   pear    20\n", "2", """ID"";""NAME"";""QTY""\r\n1;""apple"";10\r\n2;""pear"";20\r\n")>
+    <InlineData("in.txt", "ID  NAME    QTY\n1   apple   10\n2   pear\n", "2", """ID"";""NAME"";""QTY""\r\n1;""apple"";10\r\n2;""pear"";\r\n")>
+    <InlineData("in.txt", "\n\n", "0", """No data""\r\n")>
+    <InlineData("in.csv", "P;Q\n1.234,5;1 500,5\n2.000;2 000\n", "2", """P"";""Q""\r\n1234.5;1500.5\r\n2000;2000\r\n")>
+    <InlineData("in.html", "<html><body><table><thead><tr><th>A</th><th>B</th><th>C</th></tr></thead><tr><td>0</td><td colspan=2>w</td></tr>" &
+                "<tr><td>1</td><td>x</td><td>y</td></tr><tr><td>s1</td><td>s2</td></tr><tr><td>2</td><td></td><td>z</td></tr></table>" &
+                "<table><tr><th>A</th><th>B</th><th>C</th><th>D</th></tr><tr><td>3</td><td>p</td><td>q</td><td>r</td></tr></table></body></html>",
+                "4", """A"";""B"";""C""\r\n0;""w"";\r\n1;""x"";""y""\r\n2;;""z""\r\n3;""p"";""q""\r\n")>
     Public Sub TextToCSV_EachInputKind(name As String, text As String, rows As String, expected As String)
         Write(name, text.Replace("\r\n", vbCrLf).Replace("\n", vbLf))
         Dim output As String = Nothing

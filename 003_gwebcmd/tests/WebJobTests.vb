@@ -19,6 +19,10 @@ Public Class WebJobTests
             "nolink.json", "{""items"":[{""id"":2,""name"":""z""}]}",
             "odata.json", "{""d"":{""results"":[{""id"":1,""name"":""x""},{""id"":2,""name"":""y""}],""__next"":""BASE/odata2.json""}}",
             "odata2.json", "{""d"":{""results"":[{""id"":3,""name"":""z""}]}}",
+            "odata3.json", "{""d"":{""results"":[{""id"":1}],""__next"":""BASE/odata4.json""}}",
+            "odata4.json", "{""d"":{""results"":[]}}",
+            "arr.json", "[{""id"":1},{""id"":2,""__next"":""BASE/arr2.json""}]",
+            "arr2.json", "[{""id"":3}]",
             "data.csv", "id;name" & vbLf & "1;x" & vbLf & "2;y" & vbLf,
             "google.html", "<html><body><div id=""ires""><ol><li class=""g""><h3><a href=""/url?q=http://example.org/a&amp;sa=U"">First &amp; best</a></h3>" &
                 "<cite>example.org/a</cite><span class=""st"">About" & vbLf & " it</span></li><li class=""g obcontainer""><a href=""/x"">skip</a></li></ol></div>" &
@@ -69,13 +73,15 @@ Public Class WebJobTests
 
     <Theory>
     <InlineData("odata.json", """id"";""name""|1;""x""|2;""y""|3;""z""|")>
+    <InlineData("odata3.json", """id""|1|")>
+    <InlineData("arr.json", """id"";""__next""|1;|2;""BASE/arr2.json""|3;|")>
     <InlineData("feed.xml", """id"";""title""|1;""a""|2;""b""|3;""c""|")>
     <InlineData("page1.html", """A"";""B"";""C""|1;""one"";""x""|2;""two"";""y""|")>
     <InlineData("data.csv", """id"";""name""|1;""x""|2;""y""|")>
     Public Sub WebToCSV_AllPagesToOneCsv(start As String, expected As String)
         Dim output As String = Nothing
         Assert.Equal(0, Run(output, "WebToCSV", base & start, "raw.txt", "out.csv", "/Pages:2", "/EchoOutputFileName"))
-        Assert.Equal(expected.Replace("|", vbCrLf), Read("out.csv"))
+        Assert.Equal(expected.Replace("|", vbCrLf), Read("out.csv").Replace(base, "BASE/"))
         Assert.Equal("out.csv - " & (expected.Split("|"c).Length - 2) & " rows", output.Trim())
         Assert.True(File.Exists(Path.Combine(folder, If(start = "data.csv", "raw.txt", "raw-02.txt"))))
     End Sub
