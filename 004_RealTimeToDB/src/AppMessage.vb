@@ -29,6 +29,6 @@ Public NotInheritable Class AppMessage
     Friend Shared Sub Add(ByVal sender As Object, ByVal messageFormat As String, ByVal ParamArray args() As Object)
         If System.Threading.Thread.CurrentThread.ManagedThreadId <> MainThreadId Then Return
         ' Numbers and dates format the same whatever the user's locale.
-        RaiseEvent AppMessageAdded(Nothing, New AppMessageEventArgs(String.Format(Globalization.CultureInfo.InvariantCulture, messageFormat, args)))
+        RaiseEvent AppMessageAdded(sender, New AppMessageEventArgs(String.Format(Globalization.CultureInfo.InvariantCulture, messageFormat, args)))
     End Sub
 End Class

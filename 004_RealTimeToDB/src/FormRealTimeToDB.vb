@@ -77,7 +77,7 @@ Public Class FormRealTimeToDB
         Dim Path As String = IO.Path.GetDirectoryName(CodeBase.LocalPath)
 
         ' Load help
-        AppHelp.Load(Path, "realtimetodb", Globalization.CultureInfo.CurrentCulture)
+        AppHelp.Load(Path, "realtimetodb", GetAppCulture())
 
         ' The RealTimeToExcel submenu and its separator are shown only when realtimetoexcel.dll
         ' sits beside the executable.

@@ -284,7 +284,8 @@ on_error:
                 cells = New List(Of IRDTopic)
                 items.Item(cell.Item) = cells
                 cells.Add(cell)
-                If Not StartAdvise(client, cell) Then Return (False)
+                ' A failed advise drops the list, so the next cell for the item tries again.
+                If Not StartAdvise(client, cell) Then items.Remove(cell.Item) : Return (False)
                 cell.Connected = True
                 Return (True)
             End If

@@ -8,11 +8,12 @@ Class rdBackground
     Private DoWorkFunc As Func(Of Object, Object)
     Private CompletedAction As Action(Of Object)
     Private Worker As BackgroundWorker
+    Private StartArgument As Object
 
     Sub New(ByVal doWorkFunc As Func(Of Object, Object), ByVal completedAction As Action(Of Object))
         Me.DoWorkFunc = doWorkFunc
         Me.CompletedAction = completedAction
-        Me.Worker = New BackgroundWorker
+        Me.Worker = New BackgroundWorker With {.WorkerSupportsCancellation = True}
         AddHandler Me.Worker.DoWork, AddressOf BackgroundWorker_DoWork
         AddHandler Me.Worker.RunWorkerCompleted, AddressOf BackgroundWorker_RunWorkerCompleted
     End Sub
@@ -28,6 +29,7 @@ Class rdBackground
     ''' </summary>
     Friend Sub Start(ByVal argument As Object)
         If Me.Worker.IsBusy Then Exit Sub
+        Me.StartArgument = argument
         Me.Worker.RunWorkerAsync(argument)
     End Sub
     Friend Sub Cancel()
@@ -57,7 +59,8 @@ Class rdBackground
             ' receiver must check the type.
             Me.CompletedAction(e.Error)
         ElseIf e.Cancelled Then
-            Me.CompletedAction(e.Result)
+            ' A cancelled run has no readable Result, so the action gets the run's argument.
+            Me.CompletedAction(Me.StartArgument)
         Else
             Me.CompletedAction(e.Result)
         End If

@@ -276,6 +276,9 @@ Class rdColumn
         End Get
         Set(ByVal Value As String)
             'Nothing parsed yet
+            _Formula = Nothing
+            _IsRtdField = False
+            _IsDdeField = False
             Me.ProgID = Nothing
             Me.Strings = Nothing
             Me.InternalFormula = Nothing

@@ -34,10 +34,10 @@ Friend NotInheritable Class rdFormula
   ''' </summary>
   Friend Shared Function GetDateTime0(cell As rdCell) As Object
     Dim value As DateTime = cell.Column.Table.RowLastUpdate(cell.Row)
-    If value.Millisecond = 0 Then
+    If value.Ticks Mod TimeSpan.TicksPerSecond = 0 Then
       Return value
     End If
-    Return value.AddMilliseconds(1000 - value.Millisecond)
+    Return value.AddTicks(TimeSpan.TicksPerSecond - value.Ticks Mod TimeSpan.TicksPerSecond)
   End Function
 
   Friend Shared Function GetDateTime1(cell As rdCell) As Object
@@ -133,20 +133,20 @@ Friend NotInheritable Class rdFormula
   End Function
 
   ''' <summary>
-  ''' Adds the missing milliseconds to reach the next whole second, so 5.250 s becomes 6 s.
+  ''' Adds the missing ticks to reach the next whole second, so 5.250 s becomes 6 s.
   ''' </summary>
   Friend Shared Function RoundSecondUp(ByVal time As TimeSpan) As TimeSpan
-    If time.Milliseconds = 0 Then
+    If time.Ticks Mod TimeSpan.TicksPerSecond = 0 Then
       Return time
     End If
-    Return time.Add(TimeSpan.FromMilliseconds(1000 - time.Milliseconds))
+    Return time.Add(TimeSpan.FromTicks(TimeSpan.TicksPerSecond - time.Ticks Mod TimeSpan.TicksPerSecond))
   End Function
 
   Friend Shared Function RoundSecondUp(ByVal time As DateTime) As DateTime
-    If time.Millisecond = 0 Then
+    If time.Ticks Mod TimeSpan.TicksPerSecond = 0 Then
       Return time
     End If
-    Return time.AddMilliseconds(1000 - time.Millisecond)
+    Return time.AddTicks(TimeSpan.TicksPerSecond - time.Ticks Mod TimeSpan.TicksPerSecond)
   End Function
 
 End Class

@@ -202,8 +202,8 @@ Public Class rdManager
     Public ReadOnly Property StartEnabled() As Boolean
         Get
             ' With no tables this is always True. After a pause the timer is stopped, so Start
-            ' is enabled again to resume.
-            Return Not (Tables.Count <> 0 AndAlso RefreshTimer.Enabled)
+            ' is enabled again to resume, but not while the tables are stopping.
+            Return Not (Tables.Count <> 0 AndAlso RefreshTimer.Enabled) AndAlso Not IsStopping
         End Get
     End Property
 

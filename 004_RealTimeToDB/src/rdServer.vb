@@ -199,6 +199,8 @@ Friend Class rdServer
             Catch ex As Exception
                 ErrorMessage = ex.Message
             End Try
+            ' As after ServerTerminate, connects and refreshes no longer call the terminated server.
+            Status = 0
         End SyncLock
     End Sub
 

@@ -466,7 +466,9 @@ AddField:
         If rdTrace.TraceSaving.Enabled AndAlso rdTrace.SavingStopped Then
             rdTrace.WriteLine("rdTable.SetCellChanged {0} {1} {2}", TableName, column.Name, row)
         End If
-        RowsToUpdate.Add(row)
+        SyncLock RowsToUpdate
+            RowsToUpdate.Add(row)
+        End SyncLock
         ' A key change makes the next save try an insert first.
         If column.IsPrimaryKey Then _RowPrimaryKeyChanges(row) = True
         ' The time is kept in the table's TimeZone, converted from local time.
@@ -528,9 +530,12 @@ AddField:
             Next
         Next
 
-        ' ActiveRows is filled only when rotation is in use. Elsewhere, a nonempty ActiveRows is
-        ' what marks rotation as active.
+        ' ActiveRows is filled only when rotation is in use. In SwapRows and DoDisconnectRow, a
+        ' nonempty ActiveRows is what marks rotation as active.
         If Server.MaxUpdateRows > 0 AndAlso Server.MaxUpdateRows < RowCount Then
+            ' A reconnect starts the rotation again, so rows of the last one are not kept.
+            ActiveRows.Clear()
+            PendingRows.Clear()
             For row As Integer = 0 To Server.MaxUpdateRows - 1
                 ActiveRows.Add(row)
             Next
@@ -569,8 +574,9 @@ AddField:
         If _RowConnectionTimes(row) = Nothing Then
             _RowConnectionTimes(row) = Now
         End If
-        ' Rows are tracked only while rotation is active.
-        If ActiveRows.Count > 0 Then
+        ' Rows are tracked only while rotation is active. With one allowed row, the swap has just
+        ' emptied ActiveRows, so the server's limit is tested and not the set.
+        If Server.MaxUpdateRows > 0 AndAlso Server.MaxUpdateRows < RowCount Then
             ActiveRows.Add(row)
         End If
     End Sub
@@ -752,7 +758,10 @@ AddField:
             Dim executeMessages As New ExecuteMessages
 
             passCount = 0
-            Dim rows() As Integer = RowsToUpdate.ToArray
+            Dim rows() As Integer
+            SyncLock RowsToUpdate
+                rows = RowsToUpdate.ToArray
+            End SyncLock
             ' Rows are snapshotted for each pass. Passes repeat for rows marked changed in the
             ' meantime, up to 10 passes, and stop early once State leaves Saving, for example when
             ' a load or stop is requested.
@@ -762,7 +771,9 @@ AddField:
                     Dim row As Integer = rows(i)
                     ' The row is removed before it is saved, so a change arriving during the save
                     ' re-adds it for the next pass. A row whose save fails is not re-added.
-                    RowsToUpdate.Remove(row)
+                    SyncLock RowsToUpdate
+                        RowsToUpdate.Remove(row)
+                    End SyncLock
 
                     ' CurrentRow selects the row that the IRDDataRow indexer reads and writes
                     ' while the processor runs.
@@ -807,7 +818,9 @@ AddField:
                 If Not State = TableState.Saving Then Exit Do
                 passCount += 1
                 If (passCount = 10) Then Exit Do
-                rows = RowsToUpdate.ToArray
+                SyncLock RowsToUpdate
+                    rows = RowsToUpdate.ToArray
+                End SyncLock
             Loop
 
             If executeMessages.HasMessage Then Connect.LastMessage += executeMessages.Message

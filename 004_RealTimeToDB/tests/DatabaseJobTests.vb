@@ -78,18 +78,20 @@ Public Class DatabaseJobTests
 
     <Fact>
     Public Sub InternalFormulas_AndColumnInTopics()
-        Exec("CREATE TABLE quotes (symbol varchar(20) PRIMARY KEY, last double NULL, local datetime NULL, utc datetime NULL, day date NULL)",
+        Exec("CREATE TABLE quotes (symbol varchar(20) PRIMARY KEY, last double NULL, local datetime NULL, utc datetime NULL, day date NULL, rounded datetime(6) NULL)",
              "INSERT INTO quotes (symbol) VALUES ('AAA'), ('BBB')")
-        Fields("quotes", "symbol", Nothing, "last", Last, "local", "=NOW()", "utc", "=UTCNOW()", "day", "=DATE()")
+        Fields("quotes", "symbol", Nothing, "last", Last, "local", "=NOW()", "utc", "=UTCNOW()", "day", "=DATE()", "rounded", "=DATETIME0()")
         Open()
         Start("ButtonServiceStart", "quotes")
         Feed("AAA LAST=10", "BBB LAST=20")
 
         Assert.True(WaitUntil(Function() Values() = "10 20"), Values())
-        Dim row() As Object = Rows("SELECT local, utc, day FROM quotes WHERE symbol = 'AAA'")
+        Dim row() As Object = Rows("SELECT local, utc, day, rounded FROM quotes WHERE symbol = 'AAA'")
         Assert.InRange(CDate(row(0)), DateTime.Now.AddMinutes(-1), DateTime.Now)
         Assert.InRange(CDate(row(1)), DateTime.UtcNow.AddMinutes(-1), DateTime.UtcNow)
         Assert.Equal(DateTime.Today, CDate(row(2)))
+        ' The row time rounded up to a whole second, to the microsecond.
+        Assert.Equal(0L, CDate(row(3)).Ticks Mod TimeSpan.TicksPerSecond)
     End Sub
 
     <Fact>
@@ -159,6 +161,19 @@ Public Class DatabaseJobTests
         Thread.Sleep(2000)
 
         Assert.Equal("1", Values())
+    End Sub
+
+    <Fact>
+    Public Sub RowRotation_OneRowAtATime_KeepsReachingEveryRow()
+        QuotesTable("AAA", "BBB")
+        Open("Feed.RtdMaxUpdateRows=1", "Feed.RtdMinUpdateTime=0", "Feed.RtdMaxUpdateTime=1000")
+        Start("ButtonServiceStart", "quotes")
+        Feed("AAA LAST=1", "BBB LAST=2")
+        Assert.True(WaitUntil(Function() Values() = "1 2"), Values())
+
+        Feed("AAA LAST=3", "BBB LAST=4")
+
+        Assert.True(WaitUntil(Function() Values() = "3 4"), Values())
     End Sub
 
     <Fact>
