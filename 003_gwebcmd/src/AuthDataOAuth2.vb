@@ -397,12 +397,12 @@ Friend Class AuthDataOAuth2
                 Return Nothing
             End If
             value = .Substring(pos + term.Length)
-            ' The value runs to the next "&" or to the end, and is not URL-decoded. For
-            ' example, "x?code=ab&state=1" with "code=" gives "ab".
+            ' The value runs to the next "&" or to the end, and is URL-decoded. For example,
+            ' "x?code=a%2Fb&state=1" with "code=" gives "a/b".
             If value.IndexOf("&"c) > 0 Then value = value.Substring(0, value.IndexOf("&"c))
         End With
 
-        Return value
+        Return Uri.UnescapeDataString(value)
     End Function
 
     ''' <summary>

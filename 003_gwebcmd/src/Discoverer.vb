@@ -130,10 +130,11 @@ Friend NotInheritable Class Discoverer
 					ElseIf statusCode < 100 Then
 						'Bad url, return a good as possible
 						Exit Do
+					Else
+						' Only levels that answered without a match are remembered, so a later call
+						' probes a matching level again and can return it.
+						TestedServiceUrlsByServiceDocument.Add(url)
 					End If
-					' Levels that matched are recorded as well, so a later call skips them and
-					' does not return them again.
-					TestedServiceUrlsByServiceDocument.Add(url)
 				End If
 				url = url.Substring(0, url.Substring(0, url.Length - 1).LastIndexOf("/"c) + 1)
 			Loop

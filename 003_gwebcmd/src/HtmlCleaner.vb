@@ -213,7 +213,7 @@ Public NotInheritable Class HtmlCleaner
                         End If
                 End Select
             ElseIf ch = "<"c Then
-                If sb(position + 1) = "!"c AndAlso sb(position + 2) = "-"c AndAlso sb(position + 3) = "-"c Then
+                If position + 3 < sb.Length AndAlso sb(position + 1) = "!"c AndAlso sb(position + 2) = "-"c AndAlso sb(position + 3) = "-"c Then
                     commentstart = position
                     ' Skips "!--". The loop's increment then moves past the last dash.
                     position += 3
@@ -235,7 +235,7 @@ Public NotInheritable Class HtmlCleaner
                         Case ParserState.IsScript
                             ' Inside a script only "</script" starts a tag. Any other "<" is
                             ' script text.
-                            If String.Equals(sb.ToString(position, 8), "</script", StringComparison.OrdinalIgnoreCase) Then
+                            If position + 8 <= sb.Length AndAlso String.Equals(sb.ToString(position, 8), "</script", StringComparison.OrdinalIgnoreCase) Then
                                 state = ParserState.IsTag
                                 tagstart = position
                                 currentID = Nothing
@@ -286,6 +286,7 @@ Public NotInheritable Class HtmlCleaner
                         ElseIf SingleTags.Contains(tagName) Then
                             'single tag - do nothing
                         ElseIf sb(tagstart + 1) = "/"c Then
+                            If level < 0 Then Throw New InvalidOperationException("HtmlCleaner: closing tag without an opening tag: " & tagName)
                             ' Builds the diagnostic text before unwinding, while the stack still
                             ' shows the mismatch.
                             Dim sb1 = New StringBuilder()
@@ -441,7 +442,10 @@ Public NotInheritable Class HtmlCleaner
                     attrStringMark = currentTagValue(attrStart)
                     [end] = currentTagValue.IndexOf(attrStringMark, attrStart + 1)
                 ElseIf attrStart < 0 OrElse attrStart > start + attributetocut.Length + 4 Then
-                    [end] = currentTagValue.IndexOf(" "c, start + attributetocut.Length + 4) - 1
+                    ' An unquoted value starts after the "=" and the spaces around it, and ends
+                    ' before the next space or the tag's closing ">".
+                    attrStart = currentTagValue.Length - currentTagValue.Substring(start + attributetocut.Length).TrimStart(" "c, "="c).Length
+                    [end] = currentTagValue.IndexOfAny(New [Char]() {" "c, ">"c}, attrStart) - 1
                 Else
                     [end] = -1
                 End If

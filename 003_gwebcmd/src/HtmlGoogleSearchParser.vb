@@ -18,7 +18,7 @@ Friend NotInheritable Class HtmlGoogleSearchParser
         Dim data As List(Of ResultItem) = New List(Of ResultItem)()
         ParsePage(text, data)
 
-        PrintFile(outputFileName, System.Text.Encoding.UTF8, data)
+        PrintFile(outputFileName, outputEncoding, data)
     End Sub
 
     Friend Shared Sub PrintFile(outputFileName As String, outputEncoding As System.Text.Encoding, data As List(Of ResultItem))

@@ -197,7 +197,7 @@ Friend NotInheritable Class IeCmd
                     parserParameters("RootPath") = tf.StringValue(r, rootPath)
                 End If
                 If oPages = 0 AndAlso pages >= 0 Then
-                    pages = tf.IntegerValue(r, maxPages)
+                    pages = If(maxPages > 0, tf.IntegerValue(r, maxPages), 1)
                 End If
                 If Not LoadUrl(url, downloadFileName, csvFileName,
                                 outputEncoding,

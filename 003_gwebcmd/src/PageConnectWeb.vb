@@ -325,6 +325,7 @@ Partial Public Class PageConnectWeb
         ' running reads default fields: StatusCode 0, which keeps the step incomplete.
         If Not TestedUrls.TryGetValue(Url, t) Then
             t = New TestedUrlData(Me.Url, GetUrlForTest(Url))
+            t.Accept = ConnectionData.Connection.Accept
             TestedUrls.Add(Url, t)
             If IsDiscoverAsync Then
                 DiscoverUrlDataAsync(t)

@@ -417,7 +417,7 @@ Friend NotInheritable Class WebCmd
             End If
             ' A page count of 0 on the command line lets the task file "pages" column set the
             ' count for each row.
-            If pages0 = 0 AndAlso (pages >= 0) Then pages = tf.IntegerValue(r, indexPages)
+            If pages0 = 0 AndAlso (pages >= 0) AndAlso indexPages > 0 Then pages = tf.IntegerValue(r, indexPages)
             outputFileName = CommandLine.GetOutputFileName(downloadFileName, csvFileName)
             If LoadWebToCSV(url, postData, accept, userAgent, timeout, pages, noLogon, reLogon, delay, downloadFileName, outputFileName, outputEncoding, formatter, parserParameters) Then
                 ' When a command-line file name is set, rows after the first successful one append

@@ -118,9 +118,10 @@ Public NotInheritable Class WebDataLoad
     ''' <summary>
     ''' Returns the HTTP status, a WebExceptionStatus value for network failures, or 401 without
     ''' sending anything when auth cannot be applied. A 401 or a detected login redirect clears
-    ''' the stored auth and repeats the whole call once auth is set up again.
+    ''' the stored auth and repeats the whole call once auth is set up again; retried marks that
+    ''' repeat, which is not repeated again.
     ''' </summary>
-    Friend Shared Function GetWebText(url As String, postData As String, accept As String, userAgent As String, timeout As Integer, ByRef responseText As String, ByRef responseCharacterSet As String) As Integer
+    Friend Shared Function GetWebText(url As String, postData As String, accept As String, userAgent As String, timeout As Integer, ByRef responseText As String, ByRef responseCharacterSet As String, Optional retried As Boolean = False) As Integer
         Const DEFAULT_StatusCode As Integer = 200
 
         responseText = Nothing
@@ -242,10 +243,10 @@ Public NotInheritable Class WebDataLoad
         End Try
 
         ' A 401 is retried only when stored auth existed to be cleared. A login redirect is
-        ' retried whenever AutoLogon is on.
-        If statusCode = 401 AndAlso authHeaderSet AndAlso AutoLogon Then
+        ' retried whenever AutoLogon is on. Either is retried once.
+        If statusCode = 401 AndAlso authHeaderSet AndAlso AutoLogon AndAlso Not retried Then
 
-        ElseIf statusCode = 302 AndAlso AutoLogon Then
+        ElseIf statusCode = 302 AndAlso AutoLogon AndAlso Not retried Then
 
         Else
             Return statusCode
@@ -260,7 +261,7 @@ Public NotInheritable Class WebDataLoad
             Return statusCode
         End If
 
-        Return GetWebText(url, postData, accept, userAgent, timeout, responseText, responseCharacterSet)
+        Return GetWebText(url, postData, accept, userAgent, timeout, responseText, responseCharacterSet, True)
     End Function
 
     ''' <summary>

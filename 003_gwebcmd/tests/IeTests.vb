@@ -50,14 +50,14 @@ Public Class IeTests
         Assert.Equal({"""Name"";""Qty"";""Price""", """apple"";3;1.5"}, lines)
     End Sub
 
-    ''' <summary>The actions set a field; a value may hold "=".</summary>
+    ''' <summary>The actions set a field; a value may hold "=". /Pages:0 without a pages column loads one page a row.</summary>
     <Fact>
     Public Sub IeToText_TaskFile_RowColumns()
         Write("tasks.csv", "URL;filename;actions" & vbLf &
                            server.Url & "page1;one.html;q=a=b" & vbLf &
                            server.Url & "page2;two.html;" & vbLf)
         Dim output As String = Nothing
-        Assert.Equal(0, Run(output, "IeToText", "@tasks.csv"))
+        Assert.Equal(0, Run(output, "IeToText", "@tasks.csv", "/Pages:0"))
         Assert.Contains("value=""a=b""", Read("one.html"))
         Assert.Contains("pear", Read("two.html"))
     End Sub

@@ -128,6 +128,14 @@ Public Class TextToCsvTests
         Assert.Contains("AD", html)
     End Sub
 
+    ''' <summary>An unquoted attribute is cut to its own end, also when it is the last; a page may end in "&lt;".</summary>
+    <Fact>
+    Public Sub CleanHtml_UnquotedAttributes_TrailingLessThan()
+        Write("p.html", "<table><tr><td bgcolor=f0 align=left width=5>a</td><td bgcolor=1>b</td></tr></table> x <")
+        Assert.Equal(0, Run(Nothing, "CleanHtml", "p.html", "out.html"))
+        Assert.Equal("<table>" & vbLf & "<tr>" & vbLf & "<td align=left width=5>a</td>" & vbLf & "<td>b</td></tr></table> x <", Read("out.html"))
+    End Sub
+
     <Fact>
     Public Sub MissingInput_Exit3()
         Dim output As String = Nothing

@@ -105,6 +105,14 @@ Public Class WebJobTests
         Assert.True(File.Exists(Path.Combine(folder, "d1-02.json")))
     End Sub
 
+    ''' <summary>/Pages:0 without a pages column fetches one page a row.</summary>
+    <Fact>
+    Public Sub WebToCSV_TaskFileWithoutPagesColumn_OnePageARow()
+        Write("tasks.csv", "URL" & vbLf & base & "data.csv" & vbLf & base & "data.csv" & vbLf & base & "odata.json" & vbLf)
+        Assert.Equal(0, Run(Nothing, "WebToCSV", "@tasks.csv", "all.csv", "/Pages:0"))
+        Assert.DoesNotContain("""z""", Read("all.csv"))
+    End Sub
+
     <Fact>
     Public Sub WebToCSV_GoogleWebSearch()
         Dim output As String = Nothing

@@ -98,6 +98,22 @@ Public Class WizardTests
         End Using
     End Sub
 
+    ''' <summary>A root found by its service document is found again for another address under it.</summary>
+    <Fact>
+    Public Sub ReLogon_ServiceDocumentRoot_FoundEachTime()
+        Using site As New PageServer("svc/", "{}", "svc/Items", "{""d"":[2]}", "svc/Other", "{""d"":[3]}")
+            For Each name In {"svc/Items", "svc/Other"}
+                Assert.Equal(0, Drive(site.Url & name, False, True, Path.Combine(folder, "out.txt"), "en-US",
+                      Function() Find("ComboBoxServiceUrl").Text <> "",
+                      Function()
+                          Assert.Equal(site.Url & "svc/", Find("ComboBoxServiceUrl").Text)
+                          CType(Find("ButtonFinish"), Button).PerformClick()
+                          Return True
+                      End Function))
+            Next
+        End Using
+    End Sub
+
     ''' <summary>
     ''' The provider's display name is translated, so only its name (SelectedValue) signs on.
     ''' </summary>
