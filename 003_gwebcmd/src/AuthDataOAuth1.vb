@@ -90,7 +90,7 @@ Imports System.Security.Cryptography
         Dim i As Integer = work.IndexOf(term, StringComparison.OrdinalIgnoreCase)
         If i >= 0 Then
             Dim result As String = work.Substring(i + term.Length)
-            If result.IndexOf("&"c) > 0 Then
+            If result.IndexOf("&"c) >= 0 Then
                 result = result.Substring(0, result.IndexOf("&"c))
             End If
             Return result
@@ -477,8 +477,8 @@ NotInheritable Class OAuthBase
     End Function
 
     ''' <summary>
-    ''' Decodes one %XX sequence at a time, and every copy of that sequence, until no "%" has two
-    ''' characters after it.
+    ''' Decodes one %XX sequence at a time, from left to right, until no "%" has two characters
+    ''' after it. A "%" that decoding produced is not decoded again.
     ''' </summary>
     Friend Shared Function UrlDecode(ByVal value As String) As String
         If String.IsNullOrEmpty(value) Then
@@ -491,8 +491,8 @@ NotInheritable Class OAuthBase
         Do While i >= 0 AndAlso i < value.Length - 2
             s = value.Substring(i, 3)
             decoded = Chr(Integer.Parse(s.Substring(1), Globalization.NumberStyles.HexNumber, CultureInfo.InvariantCulture))
-            value = value.Replace(s, decoded)
-            i = value.IndexOf("%"c)
+            value = value.Remove(i, 3).Insert(i, decoded)
+            i = value.IndexOf("%"c, i + 1)
         Loop
         Return value
     End Function

@@ -537,7 +537,8 @@ Friend Class AuthDataOAuth2
                     mstream.Close()
                 End If
             End Try
-            If token Is Nothing Then Return token
+            ' A body without an access token, such as a JSON error, gives no token, as below.
+            If token Is Nothing OrElse String.IsNullOrEmpty(token.access_token) Then Return Nothing
 
             If Not Integer.TryParse(token.expires_in, NumberStyles.None, CultureInfo.InvariantCulture, expires_in) Then
                 expires_in = 600

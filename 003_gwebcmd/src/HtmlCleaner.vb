@@ -394,7 +394,7 @@ Public NotInheritable Class HtmlCleaner
                 endid = position
                 Select Case state
                     Case ParserState.IsTag
-                        If sb(position - 2) = "i"c AndAlso sb(position - 1) = "d"c Then
+                        If sb(position - 2) = "i"c AndAlso sb(position - 1) = "d"c AndAlso Char.IsWhiteSpace(sb(position - 3)) Then
                             startid = position + 1
                         Else
                             startid = -1

@@ -390,6 +390,8 @@ Friend NotInheritable Class IeCmd
 
         ' The first page creates IE. Later pages navigate the existing tab.
         If ie Is Nothing OrElse ieTab Is Nothing Then
+            ' An IE left from a page whose tab was not found is quit before a new one is made.
+            If ie IsNot Nothing Then ie.Quit()
             ie = GetIE()
             ie.Navigate2(url)
             ie.Visible = True
@@ -477,7 +479,7 @@ Friend NotInheritable Class IeCmd
             Return fileName
         End If
         Dim n As Integer = fileName.LastIndexOf("."c)
-        If n < 0 OrElse n < fileName.LastIndexOf("\"c) Then
+        If n < 0 OrElse n < fileName.LastIndexOfAny({"\"c, "/"c}) Then
             Return String.Format(System.Globalization.CultureInfo.InvariantCulture, "{0}-{1:D2}", fileName, pageNumber)
         Else
             Return fileName.Insert(n, String.Format(System.Globalization.CultureInfo.InvariantCulture, "-{0:D2}", pageNumber))

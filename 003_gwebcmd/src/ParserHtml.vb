@@ -246,8 +246,9 @@ Public Class ParserHtml
             PreviousTag = TagType.None
 
             Positions.Clear()
+            ' Set before the empty check, so Read ends at once on an empty first page.
+            Me.Text = If(text, String.Empty)
             If String.IsNullOrEmpty(text) Then Return
-            Me.Text = text
 
             ' Positions holds at most one entry per tag kind, the next occurrence of it. No
             ' two tag strings can match at the same character, so keys never collide.

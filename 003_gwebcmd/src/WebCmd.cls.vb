@@ -96,7 +96,7 @@ Friend NotInheritable Class WebCmd
     Public Shared Property EchoOutputFileName As Boolean = False
     ''' <summary>
     ''' Prints one console line of at most 79 characters, keeping the status whole and cutting the
-    ''' name.
+    ''' name. A status of more than 75 characters keeps no part of the name.
     ''' </summary>
     Friend Shared Sub Echo(ByVal name As String, ByVal status As String)
         Dim add As String
@@ -109,7 +109,7 @@ Friend NotInheritable Class WebCmd
         ' For example, a 100-character name with status "ok" becomes 73 characters + "... " + "ok"
         ' = 79. With no status, 75 characters + "... " are kept.
         If ((name.Length + add.Length) > 79) Then
-            add = name.Substring(0, 79 - status.Length - 4) + "... " + status ' length(name part) + length(status) + 4 = 79
+            add = name.Substring(0, Math.Max(0, 79 - status.Length - 4)) + "... " + status ' length(name part) + length(status) + 4 = 79
         Else
             add = name + add
         End If

@@ -54,7 +54,7 @@ Public NotInheritable Class WebDataLoad
             Return Nothing
         End If
 
-        Dim r As New Regex("<meta [^<]*?charset=([^""']+)")
+        Dim r As New Regex("<meta [^<]*?charset=[""']?([^""']+)")
         Dim m As Match
         Dim charSet As Encoding
 
