@@ -33,11 +33,7 @@ Friend NotInheritable Class rdFormula
   ''' Whole seconds stay as they are.
   ''' </summary>
   Friend Shared Function GetDateTime0(cell As rdCell) As Object
-    Dim value As DateTime = cell.Column.Table.RowLastUpdate(cell.Row)
-    If value.Ticks Mod TimeSpan.TicksPerSecond = 0 Then
-      Return value
-    End If
-    Return value.AddTicks(TimeSpan.TicksPerSecond - value.Ticks Mod TimeSpan.TicksPerSecond)
+    Return RoundSecondUp(cell.Column.Table.RowLastUpdate(cell.Row))
   End Function
 
   Friend Shared Function GetDateTime1(cell As rdCell) As Object
