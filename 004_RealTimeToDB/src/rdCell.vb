@@ -197,7 +197,7 @@ Friend Class rdCell
         Me.Value = value
     End Sub
 
-    Private Sub SetDdeValue1(ByVal value As String) Implements IRDTopic.SetDdeValue
+    Private Sub IRDTopic_SetDdeValue(ByVal value As String) Implements IRDTopic.SetDdeValue
         Me.SetDdeValue(value)
     End Sub
 
@@ -208,7 +208,7 @@ Friend Class rdCell
         Me.Value = value
     End Sub
 
-    Private Sub SetInitialDdeValue1(ByVal value As String) Implements IRDTopic.SetInitialDdeValue
+    Private Sub IRDTopic_SetInitialDdeValue(ByVal value As String) Implements IRDTopic.SetInitialDdeValue
         Me.SetInitialDdeValue(value)
     End Sub
 
@@ -219,7 +219,7 @@ Friend Class rdCell
         Me.Value = value
     End Sub
 
-    Private Sub SetInitialValue1(ByVal value As Object) Implements IRDTopic.SetInitialValue
+    Private Sub IRDTopic_SetInitialValue(ByVal value As Object) Implements IRDTopic.SetInitialValue
         Me.SetInitialValue(value)
     End Sub
 #End Region
