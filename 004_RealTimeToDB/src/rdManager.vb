@@ -715,10 +715,10 @@ Public Class rdManager
         AppMessage.Add(Me, "Table {0} added", newTable.Table)
     End Sub
 
-    Private Function TableIndexOf(ByVal database As rdDatabase, ByVal queryObject As String, ByVal progID As String) As Integer
+    Private Function TableIndexOf(ByVal database As rdDatabase, ByVal tableName As String, ByVal progID As String) As Integer
         For i As Integer = 0 To Tables.Count - 1
             With Tables(i)
-                If String.Equals(.TableName, queryObject, StringComparison.OrdinalIgnoreCase) = True AndAlso
+                If String.Equals(.TableName, tableName, StringComparison.OrdinalIgnoreCase) = True AndAlso
                     String.Equals(.ProgID, progID, StringComparison.OrdinalIgnoreCase) = True AndAlso
                     Object.ReferenceEquals(.Database, database) = True Then
                     Return i
