@@ -359,7 +359,7 @@ AddField:
         Dim updateColumnList As New System.Text.StringBuilder
         Dim updateWhereList As New System.Text.StringBuilder
         Dim objectNameFormat As String = Database.ServerInfo.ObjectNameFormat
-        Dim parameterName As String = Connect.ParameterNameFormat
+        Dim parameterNameFormat As String = Connect.ParameterNameFormat
 
         InsertParameters.Clear()
         UpdateParameters.Clear()
@@ -371,14 +371,14 @@ AddField:
                     insertValueList.Append(", ")
                 End If
                 insertColumnList.AppendFormat(CultureInfo.InvariantCulture, objectNameFormat, c.Name)
-                insertValueList.AppendFormat(CultureInfo.InvariantCulture, parameterName, InsertParameters.Count)
+                insertValueList.AppendFormat(CultureInfo.InvariantCulture, parameterNameFormat, InsertParameters.Count)
                 InsertParameters.Add(i)
             End If
             If c.IsUpdateable Then
                 If updateColumnList.Length > 0 Then updateColumnList.Append(", ")
                 updateColumnList.AppendFormat(CultureInfo.InvariantCulture, objectNameFormat, c.Name)
                 updateColumnList.Append(" = ")
-                updateColumnList.AppendFormat(CultureInfo.InvariantCulture, parameterName, UpdateParameters.Count)
+                updateColumnList.AppendFormat(CultureInfo.InvariantCulture, parameterNameFormat, UpdateParameters.Count)
                 UpdateParameters.Add(i)
             End If
         Next
@@ -393,7 +393,7 @@ AddField:
                 End If
                 updateWhereList.AppendFormat(CultureInfo.InvariantCulture, objectNameFormat, c.Name)
                 updateWhereList.Append(" = ")
-                updateWhereList.AppendFormat(CultureInfo.InvariantCulture, parameterName, UpdateParameters.Count)
+                updateWhereList.AppendFormat(CultureInfo.InvariantCulture, parameterNameFormat, UpdateParameters.Count)
                 UpdateParameters.Add(i)
             End If
         Next
