@@ -711,7 +711,7 @@ AddField:
             If parameter.DbType <> parameterDbType AndAlso _
                     parameterDbType = DbType.Time AndAlso _
                     sqlClient Then _
-                CType(CType(parameter, Object), Data.SqlClient.SqlParameter).SqlDbType = SqlDbType.Time
+                CType(parameter, Data.SqlClient.SqlParameter).SqlDbType = SqlDbType.Time
             command.Parameters.Add(parameter)
         Next
     End Sub
@@ -731,7 +731,7 @@ AddField:
             If parameter.DbType <> parameterDbType AndAlso _
                     parameterDbType = DbType.Time AndAlso _
                     sqlClient Then _
-                CType(CType(parameter, Object), Data.SqlClient.SqlParameter).SqlDbType = SqlDbType.Time
+                CType(parameter, Data.SqlClient.SqlParameter).SqlDbType = SqlDbType.Time
             command.Parameters.Add(parameter)
         Next
     End Sub
