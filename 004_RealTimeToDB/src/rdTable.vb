@@ -620,7 +620,6 @@ AddField:
     Private Sub LoadTableData(ByVal reader As IDataReader, ByVal isTask As Boolean)
         Dim columnIndex As Integer
         Dim fieldIndexes((Columns.Count - 1)) As Integer
-        Dim readerFieldCount As Integer
         Dim fieldIndex As Integer
         Dim schema As DataTable
         Dim OK As Boolean
