@@ -261,7 +261,7 @@ Friend Class AuthDataOAuth2
         If String.IsNullOrEmpty(authProvider.ClientId) Then Return False
 
         Dim token As OAuthToken
-        Dim access_token As String
+        Dim code As String
         Dim postData As String
 
         Dim state As String = Nothing
@@ -272,9 +272,9 @@ Friend Class AuthDataOAuth2
         ' The Azure Marketplace consent request carries x_permissions=account.
         If authProvider.ProviderType = OAuthProviderType.WindowsAzureMarketplace Then x_permissions = "account"
 
-        ' If no code comes back, access_token stays Nothing, and that selects the
+        ' If no code comes back, code stays Nothing, and that selects the
         ' client_credentials grant below.
-        access_token = Nothing
+        code = Nothing
 
         ' Open authorization page in internal browser.
         If Not String.IsNullOrEmpty(authProvider.AuthorizationUrl) Then
@@ -305,8 +305,8 @@ Friend Class AuthDataOAuth2
             If wbParameters.AuthUri Is Nothing Then Return False
 
             token = New OAuthToken()
-            ' ParseData fills either access_token (the code) or the token fields, never both.
-            ParseData(wbParameters.AuthUri.ToString(), wbParameters.Title, access_token, token)
+            ' ParseData fills either code or the token fields, never both.
+            ParseData(wbParameters.AuthUri.ToString(), wbParameters.Title, code, token)
             ' The token came back directly in the redirect, so the token endpoint is not
             ' called.
             If Not String.IsNullOrEmpty(token.access_token) Then
@@ -321,13 +321,13 @@ Friend Class AuthDataOAuth2
         End If
 
         ' No authorization code was received or authorization page is not available.
-        If access_token Is Nothing Then
+        If code Is Nothing Then
             ' No code was received, so the client_credentials grant is used.
             postData = BuildTokenQuery(authProvider.ClientId, authProvider.ClientSecret, "client_credentials", scope, Nothing, Nothing, Nothing)
         Else
             ' No grant_type is sent when ProviderName is exactly "Facebook" (the match is
             ' case-sensitive).
-            postData = BuildTokenQuery(authProvider.ClientId, authProvider.ClientSecret, If(authProvider.ProviderName = "Facebook", Nothing, "authorization_code"), scope, access_token, authProvider.RedirectUrl, Nothing)
+            postData = BuildTokenQuery(authProvider.ClientId, authProvider.ClientSecret, If(authProvider.ProviderName = "Facebook", Nothing, "authorization_code"), scope, code, authProvider.RedirectUrl, Nothing)
         End If
         token = GetToken(authProvider.AccessUrl, postData)
         If token Is Nothing Then
