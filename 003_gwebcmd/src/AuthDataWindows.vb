@@ -132,21 +132,21 @@ Friend Class AuthDataWindows
         request.Credentials = CredentialCache.DefaultCredentials
         request.Credentials = New NetworkCredential(loginName, loginPassword, CStr(Nothing))
 
-        Dim resp1 As HttpWebResponse
+        Dim response As HttpWebResponse
 
         Try
-            resp1 = request.GetResponse()
+            response = request.GetResponse()
         Catch ex As WebException
             ' A protocol error still carries the status code. Any other failure, such as DNS
             ' or a timeout, is rethrown to the caller.
             If ex.Status = WebExceptionStatus.ProtocolError Then
-                resp1 = ex.Response
+                response = ex.Response
             Else
                 Throw
             End If
         End Try
 
-        Select Case resp1.StatusCode
+        Select Case response.StatusCode
             ' 405 and 501 reject the HEAD method, not the credentials, so they count as
             ' success. 401 and every other status return False.
             Case HttpStatusCode.OK, HttpStatusCode.Found, HttpStatusCode.MethodNotAllowed, HttpStatusCode.NotImplemented
