@@ -86,17 +86,15 @@ Imports System.Security.Cryptography
     ''' example, "oauth_token=abc&amp;oauth_token_secret=xyz" with term "oauth_token=" gives "abc".
     ''' </summary>
     Private Shared Function ParseTerm(ByVal data As String, ByRef term As String) As String
-        Dim work As String = data
-        Dim i As Integer = work.IndexOf(term, StringComparison.OrdinalIgnoreCase)
+        Dim i As Integer = data.IndexOf(term, StringComparison.OrdinalIgnoreCase)
         If i >= 0 Then
-            Dim result As String = work.Substring(i + term.Length)
+            Dim result As String = data.Substring(i + term.Length)
             If result.IndexOf("&"c) >= 0 Then
                 result = result.Substring(0, result.IndexOf("&"c))
             End If
             Return result
         End If
 
-        work = Nothing
         Return Nothing
     End Function
 

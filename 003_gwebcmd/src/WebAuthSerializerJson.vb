@@ -35,8 +35,7 @@ Public Class WebAuthSerializerJson
 
     Friend Function WriteAuthObject(ByVal authObject As Object) As String
         Dim type = authObject.GetType
-        Dim result = type.Name & WriteObject(authObject).Replace(ControlChars.Cr, "").Replace(ControlChars.Lf, "")
-        Return result
+        Return type.Name & WriteObject(authObject).Replace(ControlChars.Cr, "").Replace(ControlChars.Lf, "")
     End Function
 
     Private Function IWebAuthSerializer_WriteObject(ByVal authObject As Object) As String Implements IWebAuthSerializer.WriteObject
