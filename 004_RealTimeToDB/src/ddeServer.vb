@@ -118,12 +118,12 @@ Friend Partial Class ddeServer
     ''' </summary>
     Public Sub ServerTerminate() Implements IRDServer.ServerTerminate
         Dim client As Client.DdeClient
-        Dim service As String
+        Dim topic As String
         Dim dex As NDde.DdeException
         SyncLock Me.CriticalLock
             'Remove cells, items, topics and servers
-            For Each service In Me.Clients.Keys.ToArray
-                client = Me.Clients.Item(service)
+            For Each topic In Me.Clients.Keys.ToArray
+                client = Me.Clients.Item(topic)
                 If Not client Is Nothing Then
                     RemoveHandler client.Advise, AddressOf Me.Advise
                     RemoveHandler client.Disconnected, AddressOf Me.Disconnected
@@ -136,8 +136,8 @@ Friend Partial Class ddeServer
                     End Try
                     If Not client Is Nothing Then client.Dispose()
                 End If
-                Me.Clients.Remove(service)
-                Me.Topics.Remove(service)
+                Me.Clients.Remove(topic)
+                Me.Topics.Remove(topic)
             Next
         End SyncLock
     End Sub
