@@ -391,21 +391,21 @@ Public Class FormRealTimeToDB
     End Sub
 
     Private Sub MenuItemHelpRegister_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItemHelpRegister.Click
-        Dim executingAssembly As Version = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version
+        Dim assemblyVersion As Version = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version
         Dim fileName As String = GetRegisterProductFileName()
         ' Passes product name and Major.Minor in invariant format, for example "RealTimeToDB 2.0".
-        Dim arguments As String = "RealTimeToDB " & String.Format(CultureInfo.InvariantCulture, "{0}.{1}", executingAssembly.Major, executingAssembly.Minor)
+        Dim arguments As String = "RealTimeToDB " & String.Format(CultureInfo.InvariantCulture, "{0}.{1}", assemblyVersion.Major, assemblyVersion.Minor)
         StartProcess(fileName, arguments)
-        executingAssembly = Nothing
+        assemblyVersion = Nothing
     End Sub
 
     Private Sub MenuItemRealTimeToExcelRegisterProduct_Click(sender As Object, e As EventArgs) Handles MenuItemRealTimeToExcelRegisterProduct.Click
-        Dim executingAssembly As Version = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version
+        Dim assemblyVersion As Version = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version
         Dim fileName As String = GetRegisterProductFileName()
         ' Uses this executable's version, not the RealTimeToExcel one.
-        Dim arguments As String = "RealTimeToExcel " & String.Format(CultureInfo.InvariantCulture, "{0}.{1}", executingAssembly.Major, executingAssembly.Minor)
+        Dim arguments As String = "RealTimeToExcel " & String.Format(CultureInfo.InvariantCulture, "{0}.{1}", assemblyVersion.Major, assemblyVersion.Minor)
         StartProcess(fileName, arguments)
-        executingAssembly = Nothing
+        assemblyVersion = Nothing
     End Sub
 
     Private Sub MenuItemHelpBuy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItemHelpBuy.Click
