@@ -336,8 +336,7 @@ Public Class FormRealTimeToDB
     Friend Shared Function GetConfigurationFileName() As String
         ' This is the standard application configuration file next to the executable, for example
         ' "RealTimeToDB.exe.config".
-        Dim fileName As String = System.Reflection.Assembly.GetExecutingAssembly.Location & ".config"
-        Return fileName
+        Return System.Reflection.Assembly.GetExecutingAssembly.Location & ".config"
     End Function
 
     Friend Shared Function GetRegisterProductFileName() As String
