@@ -146,8 +146,8 @@ Friend NotInheritable Class IeCmd
                 Return
             End If
             Dim tf As New TaskFile(url.Substring(1), Encoding.GetEncoding(65001))
-            Dim i As Integer
-            If Not tf.Columns.TryGetValue("URL", i) Then
+            Dim urlCol As Integer
+            If Not tf.Columns.TryGetValue("URL", urlCol) Then
                 Console.WriteLine(My.Resources.TaskFileMustHaveURL, tf.FileName)
                 Environment.ExitCode = 3
                 Return
@@ -155,14 +155,14 @@ Friend NotInheritable Class IeCmd
 
             ' TryGetValue leaves 0 for a missing column, so the "> 0" checks below treat column 0
             ' the same as a missing column.
-            Dim add, actionsCol, filename, csvFilenameCol, rootPath, maxPages As Integer
+            Dim addCol, actionsCol, filenameCol, csvFilenameCol, rootPathCol, pagesCol As Integer
 
-            tf.Columns.TryGetValue("add", add)
+            tf.Columns.TryGetValue("add", addCol)
             tf.Columns.TryGetValue("actions", actionsCol)
-            tf.Columns.TryGetValue("filename", filename)
+            tf.Columns.TryGetValue("filename", filenameCol)
             tf.Columns.TryGetValue("csvFilename", csvFilenameCol)
-            tf.Columns.TryGetValue("rootpath", rootPath)
-            tf.Columns.TryGetValue("pages", maxPages)
+            tf.Columns.TryGetValue("rootpath", rootPathCol)
+            tf.Columns.TryGetValue("pages", pagesCol)
 
             ' The o* values keep the caller's arguments. A task file column is used for a row only
             ' when the matching argument was empty, so command-line values override per-row
@@ -174,30 +174,30 @@ Friend NotInheritable Class IeCmd
             Dim oCsvFilename As String = csvFileName
             Dim oPages As Integer = pages
             Dim oRootpath As String = Nothing
-            Dim tt As Object = Nothing
-            If Not parserParameters Is Nothing AndAlso parserParameters.TryGetValue("RootPath", tt) Then
-                oRootpath = CType(tt, String)
+            Dim value As Object = Nothing
+            If Not parserParameters Is Nothing AndAlso parserParameters.TryGetValue("RootPath", value) Then
+                oRootpath = CType(value, String)
             End If
 
             For r As Integer = 0 To tf.RowCount - 1
-                url = tf.StringValue(r, i)
-                If Not formatter Is Nothing AndAlso String.IsNullOrEmpty(oAdd) AndAlso add > 0 Then
-                    formatter.Add = tf.StringValue(r, add)
+                url = tf.StringValue(r, urlCol)
+                If Not formatter Is Nothing AndAlso String.IsNullOrEmpty(oAdd) AndAlso addCol > 0 Then
+                    formatter.Add = tf.StringValue(r, addCol)
                 End If
                 If String.IsNullOrEmpty(oActions) AndAlso actionsCol > 0 Then
                     actions = tf.StringValue(r, actionsCol)
                 End If
-                If String.IsNullOrEmpty(oFilename) AndAlso filename > 0 Then
-                    downloadFileName = tf.StringValue(r, filename)
+                If String.IsNullOrEmpty(oFilename) AndAlso filenameCol > 0 Then
+                    downloadFileName = tf.StringValue(r, filenameCol)
                 End If
                 If String.IsNullOrEmpty(oCsvFilename) AndAlso csvFilenameCol > 0 Then
                     csvFileName = tf.StringValue(r, csvFilenameCol)
                 End If
-                If String.IsNullOrEmpty(oRootpath) AndAlso rootPath > 0 Then
-                    parserParameters("RootPath") = tf.StringValue(r, rootPath)
+                If String.IsNullOrEmpty(oRootpath) AndAlso rootPathCol > 0 Then
+                    parserParameters("RootPath") = tf.StringValue(r, rootPathCol)
                 End If
                 If oPages = 0 AndAlso pages >= 0 Then
-                    pages = If(maxPages > 0, tf.IntegerValue(r, maxPages), 1)
+                    pages = If(pagesCol > 0, tf.IntegerValue(r, pagesCol), 1)
                 End If
                 If Not LoadUrl(url, downloadFileName, csvFileName,
                                 outputEncoding,
@@ -605,8 +605,8 @@ Friend NotInheritable Class IeCmd
     End Sub
 
     <Diagnostics.Conditional("DEBUG")>
-    Friend Shared Sub Test(param1 As String)
-        HtmlGoogleSearchParser.ParseAndPrintPage(param1, System.Text.Encoding.Default, "1.csv", System.Text.Encoding.Default)
+    Friend Shared Sub Test(htmlFileName As String)
+        HtmlGoogleSearchParser.ParseAndPrintPage(htmlFileName, System.Text.Encoding.Default, "1.csv", System.Text.Encoding.Default)
     End Sub
 
 End Class
