@@ -42,7 +42,7 @@ Partial Public Class PageConnectWeb
         UpdateStepComplete()
     End Sub
 
-    Private Sub PageConnectDB_VisibleChanged(sender As Object, e As System.EventArgs) Handles Me.VisibleChanged
+    Private Sub PageConnectWeb_VisibleChanged(sender As Object, e As System.EventArgs) Handles Me.VisibleChanged
         If Me.Visible Then
             ' Each time the page is shown, the host form shrinks back to its minimum size.
             ParentForm.Size = ParentForm.MinimumSize
