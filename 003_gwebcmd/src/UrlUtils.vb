@@ -119,7 +119,7 @@ Friend NotInheritable Class UrlUtils
 
 	Friend Shared Function GetFormalServiceUrlByName(url As String) As String
 		Dim formalServiceUrl = GetFormalServiceUrl(url)
-		Dim indexService As Integer = CInt(url.IndexOf(".svc", StringComparison.OrdinalIgnoreCase))
+		Dim indexService As Integer = url.IndexOf(".svc", StringComparison.OrdinalIgnoreCase)
 		If indexService > 0 AndAlso formalServiceUrl IsNot Nothing Then
 			formalServiceUrl = url.Substring(0, indexService + 4) & "/"
 			Return formalServiceUrl
@@ -136,14 +136,14 @@ Friend NotInheritable Class UrlUtils
 		Dim serviceUrl = url
 		Dim index As Integer
 
-		index = CInt(serviceUrl.IndexOf("/$metadata", StringComparison.OrdinalIgnoreCase))
+		index = serviceUrl.IndexOf("/$metadata", StringComparison.OrdinalIgnoreCase)
 		If index > 0 Then
 			Return serviceUrl.Substring(0, index + 1)
 		End If
-		index = CInt(url.IndexOf("?"c))
+		index = url.IndexOf("?"c)
 		If index > 0 Then
 			serviceUrl = serviceUrl.Substring(0, index)
-			index = CInt(serviceUrl.LastIndexOf("/"c))
+			index = serviceUrl.LastIndexOf("/"c)
 			' A last slash at or before the end of the host belongs to the host part, so the
 			' address is kept and only completed with "/".
 			If index > host.Length Then
@@ -154,16 +154,16 @@ Friend NotInheritable Class UrlUtils
 			End If
 			Return serviceUrl
 		End If
-		index = CInt(url.IndexOf("~"c))
+		index = url.IndexOf("~"c)
 		If index > 0 Then
 			' A cut at "~" gets no trailing slash.
 			serviceUrl = serviceUrl.Substring(0, index)
 			Return serviceUrl
 		End If
-		index = CInt(url.IndexOf(".xml", StringComparison.OrdinalIgnoreCase))
+		index = url.IndexOf(".xml", StringComparison.OrdinalIgnoreCase)
 		If index > 0 Then
 			serviceUrl = serviceUrl.Substring(0, index)
-			index = CInt(serviceUrl.LastIndexOf("/"c))
+			index = serviceUrl.LastIndexOf("/"c)
 			If index > host.Length Then
 				serviceUrl = serviceUrl.Substring(0, index + 1)
 			Else
