@@ -316,8 +316,7 @@ Friend NotInheritable Class IeCmd
                 End If
                 ' If cleaning fails, the raw HTML is written instead.
                 Try
-                    Dim t As String = If(CleanHtml, HtmlCleaner.GetPageHtml(text), text)
-                    text = t
+                    text = If(CleanHtml, HtmlCleaner.GetPageHtml(text), text)
                 Catch ex As Exception
                     Console.WriteLine(ex.Message)
                 End Try

@@ -82,8 +82,7 @@ Friend NotInheritable Class WebCmd
             LocalizationManager.Path = appDirectory + "\Languages"
             LocalizationManager.Load("gwebcmd-", locale)
             Windows.Forms.Application.EnableVisualStyles()
-            Dim result As DialogResult = wzAuth.ShowDialog()
-            Return result
+            Return wzAuth.ShowDialog()
         Catch ex As Net.WebException
             MsgBox(ex.Message)
             Return DialogResult.Abort
@@ -138,8 +137,7 @@ Friend NotInheritable Class WebCmd
                 ' The value is shortened to its file name only when ':' or '\' appears after the
                 ' first character. If GetFileName fails, the full string is printed.
                 If (errorObject.IndexOfAny({":"c, "\"c}) > 0) Then
-                    Dim name As String = IO.Path.GetFileName(errorObject)
-                    errorObject = name
+                    errorObject = IO.Path.GetFileName(errorObject)
                 End If
             Catch ex As Exception
             End Try
@@ -323,8 +321,7 @@ Friend NotInheritable Class WebCmd
                     ' the raw body is saved.
                     If (TypeOf parser Is ParserHtml) Then
                         Try
-                            Dim actualBody As String = HtmlCleaner.GetPageHtml(body)
-                            body = actualBody
+                            body = HtmlCleaner.GetPageHtml(body)
                         Catch ex As Exception
                             Console.WriteLine(ex.Message)
                         End Try

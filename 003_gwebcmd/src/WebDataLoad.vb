@@ -347,10 +347,8 @@ Public NotInheritable Class WebDataLoad
                     pageFileName = fileName
                 End If
 
-                Dim filePath As String = pageFileName
-
-                If IO.File.Exists(filePath) Then
-                    IO.File.Delete(filePath)
+                If IO.File.Exists(pageFileName) Then
+                    IO.File.Delete(pageFileName)
                 End If
 
                 ' The encoding is fixed at the first saved page and reused for the rest,
@@ -377,9 +375,9 @@ Public NotInheritable Class WebDataLoad
                 ' encoding found, UTF-8 is used.
                 Try
                     If outputEncoding Is Nothing Then
-                        IO.File.WriteAllText(filePath, responseText, Text.Encoding.UTF8)
+                        IO.File.WriteAllText(pageFileName, responseText, Text.Encoding.UTF8)
                     Else
-                        IO.File.WriteAllText(filePath, responseText, outputEncoding)
+                        IO.File.WriteAllText(pageFileName, responseText, outputEncoding)
                     End If
                 Catch ex As Exception
                 End Try
@@ -406,24 +404,19 @@ Public NotInheritable Class WebDataLoad
         End If
 
         Dim lastDotIndex As Integer
-        Dim s As String
 
         lastDotIndex = fileName.LastIndexOf("."c)
 
         ' A dot before the last backslash belongs to a folder name, so "C:\a.b\out" gives
         ' "C:\a.b\out-03".
         If lastDotIndex < 0 OrElse lastDotIndex < fileName.LastIndexOf("\"c) Then
-            s = String.Format(Globalization.CultureInfo.InvariantCulture,
+            Return String.Format(Globalization.CultureInfo.InvariantCulture,
                 "{0}-{1:D2}", fileName, pageNumber)
-
-            Return s
         End If
 
-        s = fileName.Insert(lastDotIndex,
+        Return fileName.Insert(lastDotIndex,
             String.Format(System.Globalization.CultureInfo.InvariantCulture,
             "-{0:D2}", pageNumber))
-
-        Return s
     End Function
 
 End Class

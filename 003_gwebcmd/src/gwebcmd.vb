@@ -103,15 +103,11 @@ Friend Class gwebcmd
   End Function
 
   Private Shared Sub ShowShortHelp()
-    Dim verinfo As Version = Reflection.Assembly.GetExecutingAssembly().GetName().Version
     Console.WriteLine(My.Resources.HelpShort, GetVersion)
-    verinfo = Nothing
   End Sub
 
   Private Shared Sub ShowHelp()
-    Dim verinfo As Version = Reflection.Assembly.GetExecutingAssembly().GetName().Version
     Console.WriteLine(My.Resources.Help, GetVersion)
-    verinfo = Nothing
   End Sub
 
   Private Shared Sub ShowChmHelp()
