@@ -122,7 +122,7 @@ Public NotInheritable Class WebDataLoad
     ''' repeat, which is not repeated again.
     ''' </summary>
     Friend Shared Function GetWebText(url As String, postData As String, accept As String, userAgent As String, timeout As Integer, ByRef responseText As String, ByRef responseCharacterSet As String, Optional retried As Boolean = False) As Integer
-        Const DEFAULT_StatusCode As Integer = 200
+        Const DEFAULT_StatusCode As Integer = HttpStatusCode.OK
 
         responseText = Nothing
 
@@ -230,9 +230,9 @@ Public NotInheritable Class WebDataLoad
                 ' bounce. For example, requesting /data and landing on
                 ' /signin?ReturnUrl=%2Fdata becomes 302.
                 If Not String.IsNullOrEmpty(httpRequest.Address.Query) AndAlso httpRequest.Address.Query.IndexOf(Uri.EscapeDataString(requestPath), StringComparison.OrdinalIgnoreCase) > 0 Then
-                    statusCode = 302
+                    statusCode = HttpStatusCode.Redirect
                 ElseIf (httpRequest.Address.PathAndQuery.IndexOf("/logon.jsp?", StringComparison.OrdinalIgnoreCase) >= 0) OrElse (httpRequest.Address.PathAndQuery.IndexOf("/Login.aspx?", StringComparison.OrdinalIgnoreCase) >= 0) Then
-                    statusCode = 302
+                    statusCode = HttpStatusCode.Redirect
                 End If
             End If
         Finally
@@ -244,9 +244,9 @@ Public NotInheritable Class WebDataLoad
 
         ' A 401 is retried only when stored auth existed to be cleared. A login redirect is
         ' retried whenever AutoLogon is on. Either is retried once.
-        If statusCode = 401 AndAlso authHeaderSet AndAlso AutoLogon AndAlso Not retried Then
+        If statusCode = HttpStatusCode.Unauthorized AndAlso authHeaderSet AndAlso AutoLogon AndAlso Not retried Then
 
-        ElseIf statusCode = 302 AndAlso AutoLogon AndAlso Not retried Then
+        ElseIf statusCode = HttpStatusCode.Redirect AndAlso AutoLogon AndAlso Not retried Then
 
         Else
             Return statusCode
