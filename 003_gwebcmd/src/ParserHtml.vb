@@ -769,15 +769,15 @@ Public Class ParserHtml
 
     Private Shared Sub CalculateAddTables(ByVal parserData As ParserMetadata)
         For Each td As TableData In parserData.Tables.Values
-            Dim columnIncrement As Integer = 0
+            Dim matchedColumns As Integer = 0
             For Each kvp As KeyValuePair(Of Integer, String) In td.ColumnNames
-                If (parserData.OutputColumnIndexes.ContainsKey(kvp.Value)) Then columnIncrement += 1
+                If (parserData.OutputColumnIndexes.ContainsKey(kvp.Value)) Then matchedColumns += 1
             Next
 
             ' A table joins the output when the count of its known column names equals the
             ' number of output columns besides "_RowNum". For example, output columns _RowNum,
             ' A, B, C need three matches. Extra columns of such a table are not written.
-            If columnIncrement = (parserData.OutputColumnIndexes.Count - 1) Then
+            If matchedColumns = (parserData.OutputColumnIndexes.Count - 1) Then
                 ' all columns added
                 td.IsOutput = True
                 Dim k As Integer
@@ -1023,25 +1023,25 @@ Public Class ParserHtml
     End Sub
 
     Friend Sub GetYahooOptionsNextLink(ByVal text As String, ByRef nextUrl As String)
-        Dim yahooDate As New List(Of Tuple(Of String, Date))
-        GetYahooDateCodes(text, yahooDate)
+        Dim dateCodes As New List(Of Tuple(Of String, Date))
+        GetYahooDateCodes(text, dateCodes)
 
         ' add the date code
-        Dim DateCode As String = "&date="
+        Dim dateParameter As String = "&date="
         ' Fewer than two date codes means there is no further page.
-        If (yahooDate.Count <= 1) Then
+        If (dateCodes.Count <= 1) Then
             nextUrl = Nothing
-        ElseIf (nextUrl.IndexOf(DateCode, StringComparison.OrdinalIgnoreCase) < 0) Then
+        ElseIf (nextUrl.IndexOf(dateParameter, StringComparison.OrdinalIgnoreCase) < 0) Then
             ' Without a date in the URL, the second listed code is appended; this step does
             ' not check MaxDate.
-            nextUrl = nextUrl & DateCode & yahooDate(1).Item1
+            nextUrl = nextUrl & dateParameter & dateCodes(1).Item1
         Else
             ' The prefix keeps the URL up to and including "&date=", so the current code is
             ' dropped before candidates are compared.
-            Dim currentUrlLink As String = nextUrl.Substring(0, nextUrl.IndexOf(DateCode, StringComparison.OrdinalIgnoreCase) + DateCode.Length)
+            Dim currentUrlLink As String = nextUrl.Substring(0, nextUrl.IndexOf(dateParameter, StringComparison.OrdinalIgnoreCase) + dateParameter.Length)
 
             ' find the next url
-            For Each t As Tuple(Of String, Date) In yahooDate
+            For Each t As Tuple(Of String, Date) In dateCodes
                 ' The first code is taken whose URL sorts after the current one as a string
                 ' and whose date is before MaxDate. If MaxDate was never set it is
                 ' Date.MinValue, no date passes, and paging stops.
@@ -1062,25 +1062,25 @@ Public Class ParserHtml
         Dim index As Integer = text.IndexOf("<option", StringComparison.Ordinal)
         Do While (index > 0)
             Dim endIndex As Integer = text.IndexOf("</option>", index, StringComparison.Ordinal)
-            Dim option1 As String = text.Substring(index, endIndex - index + "</option>".Length)
+            Dim optionTag As String = text.Substring(index, endIndex - index + "</option>".Length)
 
             Dim i As Integer = text.IndexOf(">"c, index + 1)
             Dim d As Date
-            If (option1.IndexOf("""/q/op?s=", StringComparison.Ordinal) > 0) AndAlso (i > 0) AndAlso Date.TryParse(text.Substring(i + 1, endIndex - i - 1), d) Then
-                i = option1.IndexOf("""/q/op?s=", StringComparison.Ordinal)
-                Dim sym As String = option1.Substring(i + 9)
+            If (optionTag.IndexOf("""/q/op?s=", StringComparison.Ordinal) > 0) AndAlso (i > 0) AndAlso Date.TryParse(text.Substring(i + 1, endIndex - i - 1), d) Then
+                i = optionTag.IndexOf("""/q/op?s=", StringComparison.Ordinal)
+                Dim sym As String = optionTag.Substring(i + 9)
                 sym = sym.Substring(0, sym.IndexOf("&"c))
 
-                i = option1.IndexOf("value=""", StringComparison.Ordinal)
+                i = optionTag.IndexOf("value=""", StringComparison.Ordinal)
                 If (i > 0) Then
-                    Dim dateCode As String = option1.Substring(i + "value=""".Length)
+                    Dim dateCode As String = optionTag.Substring(i + "value=""".Length)
                     dateCode = dateCode.Substring(0, dateCode.IndexOf(""""c))
 
                     dateCodes.Add(New Tuple(Of String, Date)(dateCode, d))
                 End If
             End If
 
-            index = text.IndexOf("<option", index + option1.Length, StringComparison.Ordinal)
+            index = text.IndexOf("<option", index + optionTag.Length, StringComparison.Ordinal)
         Loop
     End Sub
 End Class
