@@ -234,11 +234,11 @@ Partial Friend NotInheritable Class ParserJson
             End If
             If .RootColumns.Count = 0 Then Exit Sub
 
-            Dim rootData As New List(Of String)(.RootColumns.ToArray)
-            For index As Integer = 0 To rootData.Count - 1
+            Dim rootPrefixes As New List(Of String)(.RootColumns.ToArray)
+            For index As Integer = 0 To rootPrefixes.Count - 1
                 ' The trailing dot makes the prefix match only children: root "d.results"
                 ' matches "d.results.Name" but not "d.resultsCount".
-                rootData(index) &= "."
+                rootPrefixes(index) &= "."
             Next
 
             Dim outputColumns As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
@@ -260,11 +260,11 @@ Partial Friend NotInheritable Class ParserJson
                         Continue For
                     End If
                     Dim parentNode As String = Nothing
-                    For outputIndex As Integer = 0 To rootData.Count - 1
-                        If Not parserData.IsArray AndAlso Not .ColumnName.StartsWith(rootData(outputIndex), StringComparison.OrdinalIgnoreCase) Then
+                    For rootIndex As Integer = 0 To rootPrefixes.Count - 1
+                        If Not parserData.IsArray AndAlso Not .ColumnName.StartsWith(rootPrefixes(rootIndex), StringComparison.OrdinalIgnoreCase) Then
                             Continue For
                         End If
-                        parentNode = rootData(outputIndex)
+                        parentNode = rootPrefixes(rootIndex)
                         Exit For
                     Next
                     If String.IsNullOrEmpty(parentNode) Then
@@ -542,16 +542,16 @@ Partial Friend NotInheritable Class ParserJson
         If String.IsNullOrEmpty(nextUrl) Then
             Return
         End If
-        Dim currentDate As New List(Of Date)
+        Dim expiryDates As New List(Of Date)
         Dim nextDate As New Date
-        GetGoogleOptionsDates(text, nextDate, currentDate)
+        GetGoogleOptionsDates(text, nextDate, expiryDates)
         ' nextDate = Nothing compares with the default Date.
-        If nextDate = Nothing OrElse currentDate.Count = 0 Then
+        If nextDate = Nothing OrElse expiryDates.Count = 0 Then
             nextUrl = Nothing
             Return
         End If
 
-        Dim pos, end1 As Integer
+        Dim pos, nextAmpersand As Integer
         Dim value As String
         For Each expiration As String In New String() {"&expy=", "&expm=", "&expd="}
             pos = nextUrl.IndexOf(expiration, StringComparison.OrdinalIgnoreCase)
@@ -559,21 +559,21 @@ Partial Friend NotInheritable Class ParserJson
                 ' Removing up to but not including the next '&' keeps that parameter's
                 ' separator: "a=1&expy=X&b=2" becomes "a=1&b=2". A trailing parameter is cut
                 ' off with the rest of the string.
-                end1 = nextUrl.IndexOf("&"c, pos + 1)
-                If end1 < 0 Then
+                nextAmpersand = nextUrl.IndexOf("&"c, pos + 1)
+                If nextAmpersand < 0 Then
                     nextUrl = nextUrl.Substring(0, pos)
                 Else
-                    nextUrl = nextUrl.Remove(pos, end1 - pos)
+                    nextUrl = nextUrl.Remove(pos, nextAmpersand - pos)
                 End If
             End If
         Next
 
         ' The list is sorted ascending so the earliest qualifying expiry is chosen. Month and
         ' day are written without padding.
-        currentDate.Sort()
-        For Each ld As Date In currentDate
-            If ld > nextDate AndAlso ld < MaxDate Then
-                nextUrl &= String.Format(CultureInfo.InvariantCulture, "&expy={0}&expm={1}&expd={2}", ld.Year, ld.Month, ld.Day)
+        expiryDates.Sort()
+        For Each expiry As Date In expiryDates
+            If expiry > nextDate AndAlso expiry < MaxDate Then
+                nextUrl &= String.Format(CultureInfo.InvariantCulture, "&expy={0}&expm={1}&expd={2}", expiry.Year, expiry.Month, expiry.Day)
                 Return
             End If
         Next
