@@ -552,7 +552,6 @@ Partial Friend NotInheritable Class ParserJson
         End If
 
         Dim pos, nextAmpersand As Integer
-        Dim value As String
         For Each expiration As String In New String() {"&expy=", "&expm=", "&expd="}
             pos = nextUrl.IndexOf(expiration, StringComparison.OrdinalIgnoreCase)
             If pos > 0 Then
