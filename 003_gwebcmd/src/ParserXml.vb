@@ -183,14 +183,14 @@ Friend Class ParserXml
         ' Entries are added parent first. A child therefore sees its parent's skip flag
         ' already set, and the flag spreads down the whole subtree.
         If Not String.IsNullOrEmpty(skippedColumns) Then
-            Dim strArray As String() = skippedColumns.Split(New Char() {";"c, ","c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim skippedColumnNames As String() = skippedColumns.Split(New Char() {";"c, ","c}, StringSplitOptions.RemoveEmptyEntries)
             For Each column As ColumnData In parserInfo.Metadata.Values
                 If String.IsNullOrEmpty(column.ParentName) Then Continue For
                 Dim parentColumnData As ColumnData = parserInfo.Metadata.Item(column.ParentName)
                 If parentColumnData.IsSkippedColumn Then
                     column.IsSkippedColumn = True
                 Else
-                    For Each skippedColumn As String In strArray
+                    For Each skippedColumn As String In skippedColumnNames
                         ' Matched as a case-insensitive suffix of the full dotted path, not as
                         ' an exact name.
                         If column.ColumnName.EndsWith(skippedColumn, StringComparison.OrdinalIgnoreCase) Then
@@ -201,7 +201,7 @@ Friend Class ParserXml
             Next
         End If
         If Not String.IsNullOrEmpty(collapsedColumns) Then
-            Dim strArray As String() = collapsedColumns.Split(New Char() {";"c, ","c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim collapsedColumnNames As String() = collapsedColumns.Split(New Char() {";"c, ","c}, StringSplitOptions.RemoveEmptyEntries)
             For Each column As ColumnData In parserInfo.Metadata.Values
                 If String.IsNullOrEmpty(column.ParentName) Then Continue For
                 If column.IsSkippedColumn Then Continue For
@@ -211,7 +211,7 @@ Friend Class ParserXml
                 If parentColumnData.IsValueParentColumn Then
                     column.ValueParentName = column.ParentName
                 Else
-                    For Each collapsedColumn As String In strArray
+                    For Each collapsedColumn As String In collapsedColumnNames
                         If column.ColumnName.EndsWith(collapsedColumn, StringComparison.OrdinalIgnoreCase) Then
                             column.IsValueParentColumn = True
                         End If
@@ -222,11 +222,11 @@ Friend Class ParserXml
         ' Ignored tags match the local name exactly (case-insensitive). The tag's value is
         ' merged into its parent's column, or into the column the parent already feeds.
         If Not String.IsNullOrEmpty(ignoredTagList) Then
-            Dim strArray As String() = ignoredTagList.Split(New Char() {";"c, ","c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim ignoredTagNames As String() = ignoredTagList.Split(New Char() {";"c, ","c}, StringSplitOptions.RemoveEmptyEntries)
             For Each column As ColumnData In parserInfo.Metadata.Values
                 If String.IsNullOrEmpty(column.ParentName) Then Continue For
                 If column.IsSkippedColumn Then Continue For
-                For Each ignoredTag As String In strArray
+                For Each ignoredTag As String In ignoredTagNames
                     If String.Equals(column.PropertyName, ignoredTag, StringComparison.OrdinalIgnoreCase) Then
                         Dim parentColumnData As ColumnData = parserInfo.Metadata.Item(column.ParentName)
                         ' This turns the parent into an output column even if it has no text
