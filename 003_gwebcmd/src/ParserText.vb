@@ -108,16 +108,16 @@ Public Class ParserText
         columns(columns.Count - 1).Length = 0
 
         '-- bepaal of een _RowNum kolom moet worden toegevoegd
-        Dim startRowIndex As Integer = If(String.Equals(columns(0).Name, "_RowNum", StringComparison.OrdinalIgnoreCase), 0, 1)
+        Dim startColumn As Integer = If(String.Equals(columns(0).Name, "_RowNum", StringComparison.OrdinalIgnoreCase), 0, 1)
 
         Dim rows As Integer = lines.Count
 
         ' The array is indexed (column, row), and row 0 holds the header names.
-        ReDim arr(columns.Count + startRowIndex - 1, rows - 1)
+        ReDim arr(columns.Count + startColumn - 1, rows - 1)
         Dim row As Integer = 0
-        Dim col As Integer = startRowIndex - 1
+        Dim col As Integer = startColumn - 1
 
-        If startRowIndex = 1 Then
+        If startColumn = 1 Then
             arr(0, 0) = "_RowNum"
         End If
 
@@ -130,9 +130,9 @@ Public Class ParserText
         '-- vul de data in
         For Each line2 In lines.Skip(1)
             row += 1
-            col = startRowIndex - 1
+            col = startColumn - 1
             ' The added row numbers start at 0 for the first data line.
-            If startRowIndex = 1 Then arr(0, row) = row - 1         '# overslaan van header verwerkt
+            If startColumn = 1 Then arr(0, row) = row - 1         '# overslaan van header verwerkt
             For Each column In columns
                 col += 1
                 Dim value As String = If(column.Length = 0, line2.Substring(column.Start), line2.Substring(column.Start, column.Length)).Trim
