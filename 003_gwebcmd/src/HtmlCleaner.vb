@@ -162,7 +162,7 @@ Public NotInheritable Class HtmlCleaner
         Dim commentstart As Integer = 0
 
         Dim startid As Integer = -1
-        Dim endid As Integer = -1
+        Dim equalsPosition As Integer = -1
         Dim currentID As String = Nothing
 
         Dim attrStringMark = """"c
@@ -198,7 +198,7 @@ Public NotInheritable Class HtmlCleaner
                     Case ParserState.IsTag
                         ' A quote opens an attribute string only directly after "=" or "= ". While
                         ' in a string, "<" and ">" are ignored.
-                        If endid = position - 1 OrElse (endid = position - 2 AndAlso sb(position - 1) = " "c) Then
+                        If equalsPosition = position - 1 OrElse (equalsPosition = position - 2 AndAlso sb(position - 1) = " "c) Then
                             state = ParserState.IsTagString
                             attrStringMark = sb(position)
                         End If
@@ -289,18 +289,18 @@ Public NotInheritable Class HtmlCleaner
                             If level < 0 Then Throw New InvalidOperationException("HtmlCleaner: closing tag without an opening tag: " & tagName)
                             ' Builds the diagnostic text before unwinding, while the stack still
                             ' shows the mismatch.
-                            Dim sb1 = New StringBuilder()
+                            Dim diagnostic = New StringBuilder()
                             If Not String.Equals(tags(level), tagName, StringComparison.OrdinalIgnoreCase) Then
-                                sb1.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "{0,-10} {1}", "Tag stack:", "Start")
-                                sb1.AppendLine()
+                                diagnostic.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "{0,-10} {1}", "Tag stack:", "Start")
+                                diagnostic.AppendLine()
                                 For j As Integer = 0 To level
-                                    sb1.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "{0,-10} {1}", tags(j), indexes(j))
-                                    sb1.AppendLine()
+                                    diagnostic.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "{0,-10} {1}", tags(j), indexes(j))
+                                    diagnostic.AppendLine()
                                 Next
-                                sb1.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "Current closing tag: {0}", tagName)
-                                sb1.AppendLine()
-                                sb1.AppendLine("Bug text:")
-                                sb1.AppendLine(sb.ToString(indexes(level), position - indexes(level) + 1))
+                                diagnostic.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "Current closing tag: {0}", tagName)
+                                diagnostic.AppendLine()
+                                diagnostic.AppendLine("Bug text:")
+                                diagnostic.AppendLine(sb.ToString(indexes(level), position - indexes(level) + 1))
 
                                 ' Pops auto-corrected tags until the name matches. The bottom two
                                 ' entries are never popped.
@@ -318,9 +318,9 @@ Public NotInheritable Class HtmlCleaner
                             End If
 
                             If Not String.Equals(tags(level), tagName, StringComparison.OrdinalIgnoreCase) Then
-                                sb1.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "HtmlCleaner level tags are not equal: {0} {1}", tags(level), tagName)
-                                sb1.AppendLine()
-                                Throw New InvalidOperationException(sb1.ToString())
+                                diagnostic.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "HtmlCleaner level tags are not equal: {0} {1}", tags(level), tagName)
+                                diagnostic.AppendLine()
+                                Throw New InvalidOperationException(diagnostic.ToString())
                             End If
 
                             ' Resets the cut start to the opening tag, so a cut removes the whole
@@ -391,7 +391,7 @@ Public NotInheritable Class HtmlCleaner
                 End Select
             ElseIf ch = "="c Then
                 ' Records every "=" so a following quote can be recognized as an attribute value.
-                endid = position
+                equalsPosition = position
                 Select Case state
                     Case ParserState.IsTag
                         If sb(position - 2) = "i"c AndAlso sb(position - 1) = "d"c AndAlso Char.IsWhiteSpace(sb(position - 3)) Then
