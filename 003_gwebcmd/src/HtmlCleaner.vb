@@ -413,9 +413,7 @@ Public NotInheritable Class HtmlCleaner
             position += 1
         End While
 
-        Dim res = sb.ToString()
-
-        Return res
+        Return sb.ToString()
     End Function
 
     ''' <summary>
