@@ -150,9 +150,9 @@ Friend NotInheritable Class HtmlGoogleSearchParser
                 position += 1
                 item.Position = position
 
-                Dim h3s As HtmlElementCollection = li.GetElementsByTagName("a")
-                If h3s IsNot Nothing AndAlso h3s.Count > 0 Then
-                    Dim a As HtmlElement = h3s(0)
+                Dim aList As HtmlElementCollection = li.GetElementsByTagName("a")
+                If aList IsNot Nothing AndAlso aList.Count > 0 Then
+                    Dim a As HtmlElement = aList(0)
 
                     item.Url = ExtractURL(a.GetAttribute("href"))
                     item.Title = a.InnerText
