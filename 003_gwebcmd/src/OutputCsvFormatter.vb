@@ -150,11 +150,11 @@ Friend Class OutputCsvFormatter
                 Dim nameWithoutPage As String = IO.Path.GetFileNameWithoutExtension(inputFileName)
                 ' The page is the number after the last "-". For example, "report-3.csv" gives
                 ' "report", while "report-x.csv" and "-3.csv" stay whole.
-                Dim pageInvisPosition As Integer = nameWithoutPage.LastIndexOf("-"c)
+                Dim dashPosition As Integer = nameWithoutPage.LastIndexOf("-"c)
                 Dim pageNumber As Integer
-                If pageInvisPosition > 0 AndAlso pageInvisPosition < nameWithoutPage.Length - 1 AndAlso _
-                   Integer.TryParse(nameWithoutPage.Substring(pageInvisPosition + 1), pageNumber) Then
-                  arr(index, 1) = nameWithoutPage.Substring(0, pageInvisPosition)
+                If dashPosition > 0 AndAlso dashPosition < nameWithoutPage.Length - 1 AndAlso _
+                   Integer.TryParse(nameWithoutPage.Substring(dashPosition + 1), pageNumber) Then
+                  arr(index, 1) = nameWithoutPage.Substring(0, dashPosition)
                 Else
                   arr(index, 1) = nameWithoutPage
                 End If
@@ -170,9 +170,9 @@ Friend Class OutputCsvFormatter
               Dim pageNumber As Integer
               Try
                 Dim nameWithoutPage As String = IO.Path.GetFileNameWithoutExtension(inputFileName)
-                Dim pageInvisPosition As Integer = nameWithoutPage.LastIndexOf("-"c)
-                If pageInvisPosition > 0 AndAlso pageInvisPosition < nameWithoutPage.Length - 1 AndAlso _
-                   Integer.TryParse(nameWithoutPage.Substring(pageInvisPosition + 1), pageNumber) Then
+                Dim dashPosition As Integer = nameWithoutPage.LastIndexOf("-"c)
+                If dashPosition > 0 AndAlso dashPosition < nameWithoutPage.Length - 1 AndAlso _
+                   Integer.TryParse(nameWithoutPage.Substring(dashPosition + 1), pageNumber) Then
                   arr(index, 1) = pageNumber
                 End If
               Catch ex As Exception
