@@ -170,7 +170,7 @@ Friend NotInheritable Class DataCleaner
         Dim dateFormats As IList(Of Tuple(Of CultureInfo, String))
         Dim rowDateFormats As List(Of Tuple(Of CultureInfo, String))
         Dim dateFormat As Tuple(Of CultureInfo, String)
-        Dim cellPerRowOK As Boolean
+        Dim rowAlreadyTyped As Boolean
         Dim row As Integer
         Dim index As Integer
         Dim commaIndex As Integer
@@ -200,7 +200,7 @@ Friend NotInheritable Class DataCleaner
         ' In a row where every sampled cell is Nothing or a placeholder, no format is ruled out
         ' and the row becomes a date row. The only effect is that its placeholders become Nothing.
         For row = 1 To dataArray.GetLength(0) - 1
-            cellPerRowOK = False
+            rowAlreadyTyped = False
             rowType = DataType.Unknown
             numberOK = True
             dateOK = True
@@ -217,7 +217,7 @@ Friend NotInheritable Class DataCleaner
                 ' A non-string cell means the row is already typed, so the whole row is left as it
                 ' is.
                 If Not TypeOf cell Is String Then
-                    cellPerRowOK = True
+                    rowAlreadyTyped = True
                     Exit For
                 End If
                 celltext = cell
@@ -286,7 +286,7 @@ Friend NotInheritable Class DataCleaner
                 End If
             Next
 
-            If cellPerRowOK Then
+            If rowAlreadyTyped Then
                 Continue For
             End If
 
