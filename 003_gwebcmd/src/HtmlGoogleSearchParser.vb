@@ -242,7 +242,7 @@ Friend NotInheritable Class HtmlGoogleSearchParser
         End If
 
         ' One pass of double-space replacement, so four spaces become two.
-        Return value.Replace(ChrW(10), " "c).Replace(ChrW(13), " "c).Replace("  ", " ")
+        Return value.Replace(ControlChars.Lf, " "c).Replace(ControlChars.Cr, " "c).Replace("  ", " ")
     End Function
 
     ''' <summary>

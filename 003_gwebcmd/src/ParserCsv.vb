@@ -24,7 +24,7 @@ Partial Public Class ParserCsv : Implements IParser
     End If
 
     ' For a Char result, Nothing is Chr(0), which means no separator was found.
-    Return Not GetColumnSeparator(text) = Chr(0)
+    Return Not GetColumnSeparator(text) = ControlChars.NullChar
   End Function
 
   Public Shared Function GetColumnSeparator(ByVal text As String) As Char

@@ -374,7 +374,7 @@ Public Class ParserHtml
             If i < 0 Then Return Nothing
 
             Dim foundEquals As Boolean = False
-            Dim foundDelimiter As Char = ChrW(0)
+            Dim foundDelimiter As Char = ControlChars.NullChar
             For j As Integer = (i + name.Length) To (text.Length - 1)
                 i = j + 1
                 Select Case text(j)
@@ -393,7 +393,7 @@ Public Class ParserHtml
             If i > text.Length Then Return Nothing
             If Not foundEquals Then Return GetAttributeValue(text.Substring(i), name)
 
-            If foundDelimiter = ChrW(0) Then foundDelimiter = " "c
+            If foundDelimiter = ControlChars.NullChar Then foundDelimiter = " "c
             For j As Integer = i To (text.Length - 1)
                 If text(j) = foundDelimiter OrElse (foundDelimiter = " "c AndAlso text(j) = ">"c) Then
                     Return text.Substring(i, j - i)
