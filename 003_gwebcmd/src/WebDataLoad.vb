@@ -407,9 +407,9 @@ Public NotInheritable Class WebDataLoad
 
         lastDotIndex = fileName.LastIndexOf("."c)
 
-        ' A dot before the last backslash belongs to a folder name, so "C:\a.b\out" gives
-        ' "C:\a.b\out-03".
-        If lastDotIndex < 0 OrElse lastDotIndex < fileName.LastIndexOf("\"c) Then
+        ' A dot before the last backslash or slash belongs to a folder name, so "C:\a.b\out"
+        ' gives "C:\a.b\out-03".
+        If lastDotIndex < 0 OrElse lastDotIndex < fileName.LastIndexOfAny({"\"c, "/"c}) Then
             Return String.Format(Globalization.CultureInfo.InvariantCulture,
                 "{0}-{1:D2}", fileName, pageNumber)
         End If
